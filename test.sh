@@ -28,5 +28,6 @@ trap '$AS "$PGBIN/pg_ctl" -D "$PGTMP/data" -m immediate stop >/dev/null; rm -rf 
 export TTS_TEST_SERVER="Host=127.0.0.1;Port=$PGPORT;Username=postgres"
 
 export MONO_IOMAP=all
+export XDG_CONFIG_HOME="$PGTMP/config"  # config, log and offline files of the tests
 dotnet build TroubleTicketSystem.slnx
 xvfb-run -a dotnet test TroubleTicketSystem.slnx --no-build
