@@ -80,7 +80,7 @@ Namespace DBs
             Dim anyUser As Boolean = value Is Nothing OrElse value.ToString() = ""
             Dim assigned As New HashSet(Of Integer)(
                 From a As DataRow In getTable("Assignment").Rows
-                Where CStr(a("TableName")) = t.TableName AndAlso (flag OrElse anyUser OrElse CInt(a(column)) = CInt(value))
+                Where CStr(a("TableName")) = t.TableName AndAlso (flag OrElse anyUser OrElse Equals(a(column), CInt(value)))
                 Select CInt(a("ObjectID")))
             Dim result As DataTable = t.Clone()
             For Each r As DataRow In t.Rows
