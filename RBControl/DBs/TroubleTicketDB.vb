@@ -31,7 +31,7 @@ Namespace DBs
             Return writeTableHoldConn(t, dbTable, False, Nothing)
         End Function
 
-        ''' <summary>As WriteTable; with holdConnection the connection stays open for the next write.</summary>
+        ''' <summary>As WriteTable; with holdConnection the connection stays open for the next write (conn: callers pass Nothing, unused).</summary>
         Public Function writeTableHoldConn(t As DataTable, dbTable As String, holdConnection As Boolean, conn As Object) As Integer
             Return Math.Max(execute("Write", t, dbTable, holdConnection, False), 0)
         End Function
