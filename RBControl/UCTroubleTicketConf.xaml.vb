@@ -8,7 +8,10 @@ Public Class UCTroubleTicketConf
     Public Sub New()
         InitializeComponent()
         Try
-            Dim config As TroubleTicketConfig = ConfigManager.getConfig(TroubleTicketConfig.RootNameSpace)
+            ' Without a saved config the defaults are shown, and getConfig's default-config notice is
+            ' not raised again while the user is entering the first config.
+            Dim config As TroubleTicketConfig = If(ConfigManager.isDefaultConfig(TroubleTicketConfig.RootNameSpace),
+                New TroubleTicketConfig, ConfigManager.getConfig(TroubleTicketConfig.RootNameSpace))
             txtConnectionString.Text = config.ConnectionString
             txtWiWaConnectionString.Text = config.WiWaConnectionString
             chkCTIAvailable.IsChecked = config.CTIAvailable
