@@ -24,7 +24,6 @@ Public Class UCCTI
     Public Shared currentPhoneCallObj As PhoneCall
 
     Private Shared WithEvents ctiCC As renveVel.ctiCallControl
-    Private Shared deviceID As String
     ''' <summary>The other party's number of the call in progress, Nothing when the line is idle.</summary>
     Private Shared currentNumber As String
 
@@ -33,7 +32,6 @@ Public Class UCCTI
         Try
             If ctiCC Is Nothing Then
                 Dim config As TroubleTicketConfig = ConfigManager.getConfig(TroubleTicketConfig.RootNameSpace)
-                deviceID = config.CTIDeviceID
                 ctiCC = New renveVel.ctiCallControl(config.CTIDeviceID, config.CTITimer)
             End If
             WFHost.Child = ctiCC
@@ -54,7 +52,6 @@ Public Class UCCTI
     Public Shared Sub CloseCTI()
         If ctiCC Is Nothing Then Return
         Try
-            PhoneLineStub.PhoneLine.Open(deviceID).HangUp()
             ctiCC.Dispose()
         Catch ex As Exception
             LogManager.logError(ex, "UCCTI - CTI konnte nicht geschlossen werden. ", True)

@@ -22,6 +22,7 @@ Public Class ConfigTests
             raised = Nothing
             Dim reloaded As TroubleTicketConfig = ConfigManager.getConfig("TroubleTicketSystem")
             Assert.Null(raised)
+            Assert.Same(c, reloaded)
             Assert.False(ConfigManager.isDefaultConfig("TroubleTicketSystem"))
             Assert.Equal("Host=db1", reloaded.ConnectionString)
             Assert.True(reloaded.CTIAvailable)

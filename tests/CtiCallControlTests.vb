@@ -57,11 +57,12 @@ Public Class CtiCallControlTests
     End Sub
 
     <Fact>
-    Public Sub CallEndedBeforeTheMinimumTimeRaisesNoMinTimeExceeded()
+    Public Sub ControlClosedBeforeTheMinimumTimeHangsUpWithoutMinTimeExceeded()
         line.Ring("0301234")
         line.Answer()
-        line.HangUp()
+        cti.Dispose()
         Pump(400)
+        Assert.Null(line.Number)
         Assert.Equal({"OnIncomingCall 0301234", "OnCallConnected 0301234", "OnCallEnd 0301234"}, events)
     End Sub
 

@@ -92,10 +92,12 @@ Public Class ctiCallControl
     End Sub
 
     ''' <summary>
-    ''' The line is shared by device ID and outlives the control, so its events are let go here.
+    ''' The line is shared by device ID and outlives the control, so its call is hung up and its
+    ''' events are let go here.
     ''' </summary>
     Protected Overrides Sub Dispose(disposing As Boolean)
-        If disposing Then
+        If disposing AndAlso line IsNot Nothing Then
+            line.HangUp()
             line = Nothing
             minTimer.Dispose()
         End If

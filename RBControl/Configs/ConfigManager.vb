@@ -9,6 +9,7 @@ Namespace Configs
     Public Class ConfigManager
         Public Shared Event defaultConfigLoaded(RootNameSpace As String)
         Private Shared ReadOnly serializer As New XmlSerializer(GetType(TroubleTicketConfig))
+        Private Shared ReadOnly configs As New Dictionary(Of String, TroubleTicketConfig)
 
         ''' <summary>The folder of the config, log and offline files; created when missing.</summary>
         Friend Shared Function dataFolder() As String
@@ -21,19 +22,22 @@ Namespace Configs
             Return Path.Combine(dataFolder(), ns & ".config.xml")
         End Function
 
-        ''' <summary>Reads the saved config; without one (or when it cannot be read) a default config.</summary>
+        ''' <summary>The saved config, read once and then handed out as the same object, so that every window sees the edits; without one (or when it cannot be read) a default config.</summary>
         Public Shared Function getConfig(ns As String) As TroubleTicketConfig
             If File.Exists(configFile(ns)) Then
+                If configs.ContainsKey(ns) Then Return configs(ns)
                 Try
                     Using s As Stream = File.OpenRead(configFile(ns))
-                        Return CType(serializer.Deserialize(s), TroubleTicketConfig)
+                        configs(ns) = CType(serializer.Deserialize(s), TroubleTicketConfig)
+                        Return configs(ns)
                     End Using
                 Catch ex As Exception
                     LogManager.logError(ex, "Konfiguration konnte nicht gelesen werden: " & configFile(ns), True)
                 End Try
             End If
             RaiseEvent defaultConfigLoaded(ns)
-            Return New TroubleTicketConfig
+            configs(ns) = New TroubleTicketConfig
+            Return configs(ns)
         End Function
 
         Public Shared Function isDefaultConfig(ns As String) As Boolean
@@ -44,6 +48,7 @@ Namespace Configs
             Using s As Stream = File.Create(configFile(TroubleTicketConfig.RootNameSpace))
                 serializer.Serialize(s, c)
             End Using
+            configs(TroubleTicketConfig.RootNameSpace) = c
         End Sub
     End Class
 End Namespace
