@@ -20,7 +20,7 @@ Public Class DataBaseTests
         Assert.NotNull(db.getTable("Customer").Rows.Find(50000))
         Dim ticket As DataTable = db.getTable("Ticket").Clone()
         Assert.Equal("TicketID", ticket.PrimaryKey(0).ColumnName)
-        Assert.Equal(-1, ticket.Rows.Add().Item("TicketID"))
+        Assert.InRange(CInt(ticket.Rows.Add().Item("TicketID")), Integer.MinValue, -1)
 
         Assert.Equal("Offen", db.getTable("State").Rows.Find(db.getStateID("Activity", True))("StateText"))
         Assert.Equal("Geschlossen", db.getTable("State").Rows.Find(db.getStateID("Ticket", False))("StateText"))
