@@ -7,7 +7,7 @@ Imports System.Windows.Data
 Imports System.Windows.Input
 Imports System.Windows.Media
 
-Imports Microsoft.Windows.Controls.Ribbon
+Imports System.Windows.Controls.Ribbon
 
 Partial Public Class ActivityForm
     ''' <summary>
@@ -278,9 +278,9 @@ Partial Public Class ActivityForm
             cboArtikel.SelectedValuePath = "BillingArticleID"
             CheckBoxAssignedTo()
 
-            ' Picks the material rows whose TaetigkeitsID equals MyID.
+            ' Picks the material rows whose ActivityID equals MyID.
             Dim ArticleQuery = From TaetigkeitArticle In DataBase.getTable("ActivityArticle")
-                               Where TaetigkeitArticle("TaetigkeitsID") = MyID
+                               Where TaetigkeitArticle("ActivityID") = MyID
                                Select TaetigkeitArticle
             For Each TaetigkeitArticle As DataRow In ArticleQuery
                 articleTable.ImportRow(TaetigkeitArticle)
@@ -782,7 +782,7 @@ Partial Public Class ActivityForm
             If IsNumeric(txtFilterTickets.Text) Then
                 DGView.CustomFilter = "TicketID = " & txtFilterTickets.Text
             Else
-                DGView.CustomFilter = "HeadText LIKE '" & txtFilterTickets.Text.Replace("'", "''") & "' or Text LIKE '" & txtFilterTickets.Text.Replace("'", "''") & "'"
+                DGView.CustomFilter = "Description LIKE '" & txtFilterTickets.Text.Replace("'", "''") & "' or Details LIKE '" & txtFilterTickets.Text.Replace("'", "''") & "'"
             End If
         Else
             DGView.CustomFilter = ""

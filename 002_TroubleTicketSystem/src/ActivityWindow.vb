@@ -36,7 +36,7 @@ Public Class ActivityWindow
     Private WithEvents tmeClearStatus As System.Windows.Forms.Timer
     Private WithEvents userControlSearch As ucSearch
     Private WithEvents articleTable As DataTable
-    Private fticket As frmTicket
+    Private fticket As TicketWindow
     Private _bAuto As Boolean
     ''' <summary>
     ''' Keyed by grid cell. False marks an empty Quantity or AdditionalInfo cell, and save
@@ -366,7 +366,7 @@ Public Class ActivityWindow
     End Sub
 
     Private Sub rbbtnOpenTicket_Click(sender As Object, e As Windows.RoutedEventArgs) Handles rbbtnOpenTicket.Click
-        fticket = New frmTicket(TicketID, 0)
+        fticket = New TicketWindow(TicketID, 0)
         fticket.Show()
         fticket.Topmost = True
     End Sub

@@ -80,6 +80,15 @@ Partial Class frmCTI
         Me.Hide()
     End Sub
 
+    ''' <summary>
+    ''' Closed comes only when the window really goes (the application ends), so the tray icon is
+    ''' released here and leaves the notification area.
+    ''' </summary>
+    Private Sub frmCTI_Closed(sender As Object, e As EventArgs)
+        tray.Visible = False
+        tray.Dispose()
+    End Sub
+
     Public Sub CallNumber(PhoneNumber As String)
         ctiCC.CallNumber(PhoneNumber)
     End Sub

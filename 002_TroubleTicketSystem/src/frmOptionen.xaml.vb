@@ -224,8 +224,8 @@ Public Class TroubleTicketOptions
         Try
             If Not IsNothing(dgArtikel.SelectedCells) Then
                 Dim selectedRow As DataRowView = dgArtikel.Items.Item(dgArtikel.SelectedIndex)
-                tbArtikelNr.Text = selectedRow.Row.Item("Artikel-Nr")
-                tbBezeichnung.Text = selectedRow.Row.Item("Bezeichnung")
+                tbArtikelNr.Text = selectedRow.Row.Item("ArticleNo")
+                tbBezeichnung.Text = selectedRow.Row.Item("Description")
                 tbArtikelNr.Focus()
                 popupArticle.IsOpen = False
             End If

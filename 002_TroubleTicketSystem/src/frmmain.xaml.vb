@@ -9,12 +9,11 @@ Imports RBControl
 Imports RBControl.DBs
 Imports RBControl.ACLs
 Imports RBControl.Configs
-Imports Microsoft.Windows.Controls.Ribbon
-Imports Microsoft.Windows.Shell
+Imports System.Windows.Controls.Ribbon
+Imports System.Windows.Shell
 Imports System.ComponentModel
 Imports System.Threading
 Imports RBControl.FilterManager
-Imports Microsoft.Windows
 
 Class frmMain
 	Dim WithEvents fOptions As TroubleTicketOptions
@@ -67,7 +66,7 @@ Class frmMain
 
 			If Not IsNothing(ttsACL) Then
 				rbCbUsers.ItemsSource = ttsACL.Users
-				rbCbUsers.SelectedValuePath = "UserID"
+				rbCbUsers.SelectedValuePath = "usersID"
 				' Preselects the logged-on user. SetAppointments reads this value even while the
 				' user filter is switched off.
 				rbCbUsers.SelectedValue = ACLManager.getCurrentUser(RootNameSpace).usersID
@@ -225,7 +224,7 @@ Class frmMain
 
 			' The glass style is used only while desktop composition is on. Otherwise Style stays
 			' Nothing and the default look applies.
-			If SystemParameters2.Current.IsGlassEnabled Then
+			If SystemParameters.IsGlassEnabled Then
 				gaugeStyle = My.Application.Resources("GadgetStyle")
 			End If
 
