@@ -31,7 +31,7 @@ Namespace DBs
             Return writeTableHoldConn(t, dbTable, False, Nothing)
         End Function
 
-        ''' <summary>As WriteTable; with holdConnection the connection stays open for the next write.</summary>
+        ''' <summary>As WriteTable; with holdConnection the connection stays open for the next write (conn: callers pass Nothing, unused).</summary>
         Public Function writeTableHoldConn(t As DataTable, dbTable As String, holdConnection As Boolean, conn As Object) As Integer
             Return Math.Max(execute("Write", t, dbTable, holdConnection, False), 0)
         End Function
@@ -80,7 +80,7 @@ Namespace DBs
             Dim anyUser As Boolean = value Is Nothing OrElse value.ToString() = ""
             Dim assigned As New HashSet(Of Integer)(
                 From a As DataRow In getTable("Assignment").Rows
-                Where CStr(a("TableName")) = t.TableName AndAlso (flag OrElse anyUser OrElse CInt(a(column)) = CInt(value))
+                Where CStr(a("TableName")) = t.TableName AndAlso (flag OrElse anyUser OrElse Equals(a(column), CInt(value)))
                 Select CInt(a("ObjectID")))
             Dim result As DataTable = t.Clone()
             For Each r As DataRow In t.Rows
