@@ -107,6 +107,9 @@ Class frmMain
 																									logo.UriSource = New Uri("pack://application:,,,/TTS_Ribbon;component/Images/user-online-2.png")
 																									logo.EndInit()
 																									imgOnlineStatus.Source = logo
+																									' Back online, changes kept offline can be written: their icon is offered.
+																									DataBaseManager.CheckForOfflineData(RootNameSpace)
+																									If DataBaseManager.offlineDataAvailable Then imgOfflineDataAvailable.Visibility = Windows.Visibility.Visible
 																								End Sub)
 		Catch ex As Exception
 			LogManager.logError(ex, "Fehler beim setzen des Status. ", True)
@@ -182,6 +185,9 @@ Class frmMain
 
 			dgSupp.ItemsSource = suppView
 			dgSupp.SelectedIndex = -1
+			' Changes kept offline in an earlier session are offered through the status bar icon.
+			DataBaseManager.CheckForOfflineData(RootNameSpace)
+			If DataBaseManager.offlineDataAvailable Then imgOfflineDataAvailable.Visibility = Windows.Visibility.Visible
 
 			' The incoming-call handlers are attached only when CTI is available, so caller info
 			' never appears otherwise.
@@ -307,7 +313,7 @@ Class frmMain
 		End Try
 	End Sub
 
-	Private Sub rbbtnNewActivity_Click(sender As Object, e As RoutedEventArgs) Handles rbbtnNewActivity.Click
+	Private Sub rbbtnNewActivity_Click(sender As Object, e As RoutedEventArgs) Handles rbbtnNewActivity.Click, rbbtnQNewActivity.Click
 		Try
 			Dim a As New ActivityForm(0, 0, Nothing, Nothing, 0)
 			a.Show()
