@@ -9,12 +9,11 @@ Imports RBControl
 Imports RBControl.DBs
 Imports RBControl.ACLs
 Imports RBControl.Configs
-Imports Microsoft.Windows.Controls.Ribbon
-Imports Microsoft.Windows.Shell
+Imports System.Windows.Controls.Ribbon
+Imports System.Windows.Shell
 Imports System.ComponentModel
 Imports System.Threading
 Imports RBControl.FilterManager
-Imports Microsoft.Windows
 
 Class frmMain
 	Dim WithEvents fOptions As TroubleTicketOptions
@@ -67,7 +66,7 @@ Class frmMain
 
 			If Not IsNothing(ttsACL) Then
 				rbCbUsers.ItemsSource = ttsACL.Users
-				rbCbUsers.SelectedValuePath = "UserID"
+				rbCbUsers.SelectedValuePath = "usersID"
 				' Preselects the logged-on user. SetAppointments reads this value even while the
 				' user filter is switched off.
 				rbCbUsers.SelectedValue = ACLManager.getCurrentUser(RootNameSpace).usersID
@@ -108,6 +107,9 @@ Class frmMain
 																									logo.UriSource = New Uri("pack://application:,,,/TTS_Ribbon;component/Images/user-online-2.png")
 																									logo.EndInit()
 																									imgOnlineStatus.Source = logo
+																									' Back online, changes kept offline can be written: their icon is offered.
+																									DataBaseManager.CheckForOfflineData(RootNameSpace)
+																									If DataBaseManager.offlineDataAvailable Then imgOfflineDataAvailable.Visibility = Windows.Visibility.Visible
 																								End Sub)
 		Catch ex As Exception
 			LogManager.logError(ex, "Fehler beim setzen des Status. ", True)
@@ -183,6 +185,9 @@ Class frmMain
 
 			dgSupp.ItemsSource = suppView
 			dgSupp.SelectedIndex = -1
+			' Changes kept offline in an earlier session are offered through the status bar icon.
+			DataBaseManager.CheckForOfflineData(RootNameSpace)
+			If DataBaseManager.offlineDataAvailable Then imgOfflineDataAvailable.Visibility = Windows.Visibility.Visible
 
 			' The incoming-call handlers are attached only when CTI is available, so caller info
 			' never appears otherwise.
@@ -225,7 +230,7 @@ Class frmMain
 
 			' The glass style is used only while desktop composition is on. Otherwise Style stays
 			' Nothing and the default look applies.
-			If SystemParameters2.Current.IsGlassEnabled Then
+			If SystemParameters.IsGlassEnabled Then
 				gaugeStyle = My.Application.Resources("GadgetStyle")
 			End If
 
@@ -308,7 +313,7 @@ Class frmMain
 		End Try
 	End Sub
 
-	Private Sub rbbtnNewActivity_Click(sender As Object, e As RoutedEventArgs) Handles rbbtnNewActivity.Click
+	Private Sub rbbtnNewActivity_Click(sender As Object, e As RoutedEventArgs) Handles rbbtnNewActivity.Click, rbbtnQNewActivity.Click
 		Try
 			Dim a As New ActivityForm(0, 0, Nothing, Nothing, 0)
 			a.Show()
