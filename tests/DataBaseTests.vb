@@ -51,9 +51,9 @@ Public Class DataBaseTests
         Assert.Equal(False, db.getTable("Ticket").Rows.Find(id)("Invoiced"))
         Assert.Equal(id, db.GetOpenTickets(50000))
 
-        t = db.getTable("Ticket").Clone()
-        t.ImportRow(db.getTable("Ticket").Rows.Find(id))
-        t.Rows(0)("StateID") = db.getStateID("Ticket", False)
+        ' The window's next save updates its own row, which now carries the new ID.
+        Assert.Equal(id, row("TicketID"))
+        row("StateID") = db.getStateID("Ticket", False)
         Assert.True(db.UpdateTable(t, "dbo.Ticket"))
         Assert.Equal(db.getStateID("Ticket", False), TestDatabase.Execute($"SELECT ""StateID"" FROM dbo.""Ticket"" WHERE ""TicketID"" = {id}"))
         Assert.Equal(0, db.GetOpenTickets(50000))
@@ -170,10 +170,11 @@ Public Class DataBaseTests
             NpgsqlConnection.ClearAllPools()
             Dim t As DataTable = db.getTable("Dictionary").Clone()
             t.Rows.Add(Nothing, "TagCloudActivity", "Tags for Activity", "offline")
-            Assert.Equal(0, db.WriteTable(t, "dbo.Dictionary"))
+            Dim tempID As Integer = db.WriteTable(t, "dbo.Dictionary")
             Assert.Equal(TestDatabase.ConnectionString, offline)
             Dim kept As DataRow = db.getTable("Dictionary").Select("Value = 'offline'").Single()
-            Assert.True(CInt(kept(0)) < 0)
+            Assert.InRange(tempID, Integer.MinValue, -1)
+            Assert.Equal(tempID, kept(0))
             DataBaseManager.CheckForOfflineData("TroubleTicketSystem")
             Assert.True(DataBaseManager.offlineDataAvailable)
 

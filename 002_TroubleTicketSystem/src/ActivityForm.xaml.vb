@@ -486,6 +486,8 @@ Partial Public Class ActivityForm
                                 Else
                                     DataBase.writeTableHoldConn(tblPositionArticle, "dbo.ActivityArticle", True, Nothing)
                                 End If
+                                ' The written row (with its new key) replaces the pending one.
+                                dr.ItemArray = tblPositionArticle.Rows(0).ItemArray
                             ElseIf dr.RowState = DataRowState.Modified Then
                                 tblPositionArticle.Rows.Clear()
                                 tblPositionArticle.ImportRow(dr)
@@ -496,6 +498,8 @@ Partial Public Class ActivityForm
                                 DataBase.DeleteTable(tblPositionArticle, "dbo.ActivityArticle")
                             End If
                         Next
+                        ' Written rows are no longer pending, so the next save does not write them again.
+                        articleTable.AcceptChanges()
                         setStatusMessage("Die Tätigkeit wurde abgespeichert.", StatusType.SuccessMessage)
                     Else
                         setStatusMessage("Die Tätigkeit konnte nicht abgespeichert werden.", StatusType.ErrorMessage)

@@ -50,6 +50,7 @@ Public Class TicketWindow
 
             ' Fügen Sie Initialisierungen nach dem InitializeComponent()-Aufruf hinzu.
             Me.CommandBindings.Add(New CommandBinding(ApplicationCommands.Close, AddressOf ApplicationCloseExecuted))
+            Me.CommandBindings.Add(New CommandBinding(ApplicationCommands.Save, AddressOf rbbtnSave_Click))
             Dim cBrush As System.Windows.Media.BrushConverter = New System.Windows.Media.BrushConverter()
             ' bbColor must exist before IsExpanded is set, since that raises
             ' expActivities_Expanded, which assigns it as the border brush.

@@ -148,7 +148,8 @@ Public Class TroubleTicketOptions
             ' Values are positional. The first column is left empty and the second takes the user
             ' ID, so the new row passes the view's UsersID filter.
             database.getTable("BillingArticle").Rows.Add(Nothing, userID, "", "")
-            dgAbrArtikel.SelectedIndex = dgAbrArtikel.Items.Count - 1
+            ' New rows get negative keys, so the newest comes first in the view sorted by BillingArticleID.
+            dgAbrArtikel.SelectedIndex = 0
         Else
             LogManager.logFatalError(Nothing, "Abrechnungsart kann nicht gespeichert werden. Dem Benutzer kann keine ID zugeordnet werden.")
         End If
@@ -173,7 +174,6 @@ Public Class TroubleTicketOptions
         Dim tableCreate As New DataTable()
         AbrArtikelModify.RowStateFilter = DataViewRowState.Added
         tableCreate = AbrArtikelModify.ToTable()
-        'bug in WriteTable -> doppelte einträge
         If tableCreate.Rows.Count > 0 Then
             If ((database.WriteTable(tableCreate, "dbo.BillingArticle")) = 0) Then res = False
         End If

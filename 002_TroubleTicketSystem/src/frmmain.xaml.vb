@@ -23,7 +23,7 @@ Class frmMain
 	Dim suppEmpView As DataView
 	Dim bbColor As Brush
 	Dim blnCalenderInitialize As Boolean = False
-	Public Shared config As TroubleTicketConfig
+	Public Shared config As TroubleTicketConfig = ConfigManager.getConfig(System.Reflection.Assembly.GetEntryAssembly.EntryPoint.DeclaringType.Namespace)
 	''' <summary>
 	''' The entry assembly's entry-point namespace is the key used for the database, config, ACL and
 	''' user lookups throughout this window.

@@ -26,14 +26,14 @@ Namespace DBs
             Return dsData.Tables(name)
         End Function
 
-        ''' <summary>Inserts every row of t (whatever its RowState); returns the last new ID, 0 on failure or when kept offline.</summary>
+        ''' <summary>Inserts every row of t (whatever its RowState); returns the last new ID (also put into the row), its temporary negative key when kept offline, 0 on failure.</summary>
         Public Function WriteTable(t As DataTable, dbTable As String) As Integer
             Return writeTableHoldConn(t, dbTable, False, Nothing)
         End Function
 
         ''' <summary>As WriteTable; with holdConnection the connection stays open for the next write (conn: callers pass Nothing, unused).</summary>
         Public Function writeTableHoldConn(t As DataTable, dbTable As String, holdConnection As Boolean, conn As Object) As Integer
-            Return Math.Max(execute("Write", t, dbTable, holdConnection, False), 0)
+            Return execute("Write", t, dbTable, holdConnection, False)
         End Function
 
         ''' <summary>Updates the rows by primary key; True when all were updated (or kept offline).</summary>
@@ -179,8 +179,8 @@ Namespace DBs
 
         ''' <summary>
         ''' Writes, updates or deletes the rows of t on the server and in dsData. Returns the last new
-        ''' ID (Write) or 1 (Update, Delete) on success, 0 on failure, -1 when the server cannot be
-        ''' reached (the change is then applied to dsData and kept offline, unless it is a replay).
+        ''' ID (Write) or 1 (Update, Delete) on success, 0 on failure; when the server cannot be reached
+        ''' the change is applied to dsData and kept offline (see keepOffline), and a replay gives -1.
         ''' </summary>
         Friend Function execute(op As String, t As DataTable, dbTable As String, hold As Boolean, replay As Boolean) As Integer
             Dim table As String = tableOf(dbTable)
@@ -188,7 +188,7 @@ Namespace DBs
             heldConnection = Nothing
             If conn Is Nothing OrElse conn.State <> ConnectionState.Open Then conn = connect(connectionFor(table))
             If conn Is Nothing Then
-                If Not replay Then keepOffline(op, t, dbTable)
+                If Not replay Then Return keepOffline(op, t, dbTable)
                 Return -1
             End If
             Dim result As Integer = 0
@@ -226,6 +226,12 @@ Namespace DBs
                             Else
                                 storeRow(table, result, stored)
                             End If
+                            ' The caller's own row gets what the server stored (the new key, the defaults).
+                            If r.Table IsNot getTable(table) Then
+                                For Each c As DataColumn In t.Columns
+                                    If stored.ContainsKey(c.ColumnName) Then r(c) = stored(c.ColumnName)
+                                Next
+                            End If
                         End If
                     End If
                     If result <= 0 Then Exit For
@@ -246,13 +252,15 @@ Namespace DBs
 
         ''' <summary>
         ''' Applies a change that cannot reach the server to dsData (a written row gets a temporary
-        ''' negative key there) and keeps it, with those keys, in the offline file.
+        ''' negative key there and in t, unless it is a pending row of dsData that has one) and keeps
+        ''' it, with those keys, in the offline file. Returns the last temporary key (Write), else -1.
         ''' </summary>
-        Private Sub keepOffline(op As String, t As DataTable, dbTable As String)
+        Private Function keepOffline(op As String, t As DataTable, dbTable As String) As Integer
             Dim table As String = tableOf(dbTable)
             Dim key As String = keyOf(t, table)
             Dim kept As DataTable = t.Clone()
             kept.TableName = table
+            Dim result As Integer = -1
             For Each r As DataRow In t.Rows
                 Dim version As DataRowVersion = If(r.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)
                 If op <> "Delete" AndAlso r.RowState = DataRowState.Deleted Then Continue For
@@ -263,15 +271,17 @@ Namespace DBs
                 ElseIf op = "Update" Then
                     storeRow(table, copy(key), values)
                 ElseIf getTable(table) IsNot Nothing Then
-                    Dim temp As DataRow = getTable(table).NewRow()
-                    values(key) = temp(key)
-                    storeRow(table, temp(key), values)
-                    copy(key) = temp(key)
+                    If r.Table IsNot getTable(table) Then r(key) = getTable(table).NewRow()(key)
+                    values(key) = r(key)
+                    storeRow(table, r(key), values)
+                    copy(key) = r(key)
+                    result = CInt(r(key))
                 End If
             Next
             DataBaseManager.keepChange(rootNameSpace, op, dbTable, kept)
             RaiseEvent ChangedDataSet()
-        End Sub
+            Return result
+        End Function
 
         Private Shared Function command(conn As NpgsqlConnection, sql As String, values As Object()) As NpgsqlCommand
             Dim cmd As New NpgsqlCommand(sql, conn)

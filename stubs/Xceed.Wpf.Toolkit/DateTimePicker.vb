@@ -37,6 +37,8 @@ Public Class DateTimePicker
         panel.Children.Add(txtValue)
         popupCalendar.PlacementTarget = txtValue
         Content = panel
+        ' Focus() on the picker takes the focus from the field edited last, as callers expect.
+        Focusable = True
         AddHandler btnCalendar.Click, AddressOf btnCalendar_Click
         AddHandler calendar.SelectedDatesChanged, AddressOf calendar_SelectedDatesChanged
         AddHandler txtValue.LostFocus, Sub() readText()
