@@ -66,7 +66,7 @@ Public Class CallerLookup
         Return Nothing
     End Function
 
-    Private Shared Function onlyDigits(s As String) As String
+    Friend Shared Function onlyDigits(s As String) As String
         Return New String(If(s, "").Where(Function(ch) Char.IsDigit(ch)).ToArray)
     End Function
 

@@ -25,8 +25,8 @@ Public Class UCTroubleTicketConf
     End Sub
 
     ''' <summary>
-    ''' The config is read again first, so values that the options window saved just before (the
-    ''' standard billing article) are kept. A number that does not parse leaves the stored value.
+    ''' The edits go into the namespace's one config object, which the options window holds too, so
+    ''' what it saved just before (the standard billing article) is kept. A number that does not parse leaves the stored value.
     ''' </summary>
     Public Sub saveConfig()
         Try

@@ -90,7 +90,7 @@ Namespace DBs
         End Function
 
         Private Function selectFromTelNumber(company As String, key As String, employees As String, phones As String(), number As String) As DataRow
-            Dim digits As String = New String(number.Where(Function(ch) Char.IsDigit(ch)).ToArray())
+            Dim digits As String = CallerLookup.onlyDigits(number)
             If digits = "" Then Return Nothing
             Dim contactPhones As String = String.Join(", ", From p In phones Select "regexp_replace(e.""" & p & """, '\D', '', 'g')")
             Dim sql As String = $"SELECT c.""Name1"", c.""Name2"", e.""Title"" AS ""Anrede"", e.""Name"" AS ""Vorname"", e.""SurName"" AS ""Name"" " &
