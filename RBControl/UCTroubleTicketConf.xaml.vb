@@ -36,7 +36,7 @@ Public Class UCTroubleTicketConf
             config.WiWaConnectionString = txtWiWaConnectionString.Text.Trim
             config.CTIAvailable = chkCTIAvailable.IsChecked.GetValueOrDefault
             config.CTIDeviceID = txtCTIDeviceID.Text.Trim
-            If Integer.TryParse(txtCTITimer.Text, number) Then config.CTITimer = number
+            If Integer.TryParse(txtCTITimer.Text, number) AndAlso number > 0 Then config.CTITimer = number
             If Integer.TryParse(txtOwnCustomerID.Text, number) Then config.OwnCustomerID = number
             config.logDebug = chkLogDebug.IsChecked.GetValueOrDefault
             ConfigManager.saveConfig(config)

@@ -111,8 +111,8 @@ Public Class TroubleTicketOptions
     End Sub
 
     Private Sub btnOK_Click(sender As Object, e As RoutedEventArgs) Handles btnOK.Click
-        ' Skipped on first run, because no database was loaded.
-        If Not bFirst Then
+        ' Skipped on first run, or when the tables could not be loaded, so the config is still saved.
+        If Not bFirst AndAlso Not IsNothing(database.getTable("BillingArticle")) Then
             SaveAbrArtikel()
         End If
 

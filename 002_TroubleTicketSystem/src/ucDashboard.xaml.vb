@@ -855,8 +855,18 @@ Public Class ucDashboard
         e.Handled = True
     End Sub
 
+    ''' <summary>Calls the customer of the activity row, as the main window's call buttons do; without customer or number nothing happens.</summary>
     Private Sub btnCallCustFromTaetigkeit_Click(sender As Object, e As RoutedEventArgs)
-
+        Try
+            Dim activity As DataRowView = CType(sender, Button).DataContext
+            Dim customer As DataRow = DataBase.getTable("Customer").Rows.Find(activity("CustomerID"))
+            Dim number As String = ""
+            If Not IsNothing(customer) Then number = customer("Phone").ToString
+            If config.CTIAvailable AndAlso number <> "" Then UCCTI.MakeCall(number)
+        Catch ex As Exception
+            LogManager.logError(ex, sender.ToString, True)
+        End Try
+        e.Handled = True
     End Sub
 #End Region
 
