@@ -361,6 +361,16 @@ Partial Public Class ActivityForm
         Me.Close()
     End Sub
 
+    ''' <summary>Opens the options dialog, as the main window's menu does.</summary>
+    Private Sub menuBtnOptions_Click(sender As Object, e As RoutedEventArgs) Handles menuBtnOptions.Click
+        Try
+            Dim fOptions As New TroubleTicketOptions(config)
+            fOptions.ShowDialog()
+        Catch ex As Exception
+            RBControl.LogManager.logError(ex, sender.ToString, True)
+        End Try
+    End Sub
+
     Private Sub CloseCommandHandler(ByVal sender As Object, ByVal e As ConsoleCancelEventArgs)
         If MessageBox.Show("Sind Sie sicher?") = MessageBoxResult.Yes Then _
         Return
@@ -415,7 +425,7 @@ Partial Public Class ActivityForm
     ''' compute NetTime, take the customer number, check the 24-hour limit, then update an existing
     ''' activity or insert a new one.
     ''' </summary>
-    Private Sub rbbtnSave_Click(sender As Object, e As RoutedEventArgs) Handles rbbtnSave.Click
+    Private Sub rbbtnSave_Click(sender As Object, e As RoutedEventArgs) Handles rbbtnSave.Click, menuBtnSave.Click
         Try
             'Fall, dass die Zeit gerade läuft
             If tTimer.Enabled Then
@@ -437,8 +447,6 @@ Partial Public Class ActivityForm
 
             Dim sStartTime As DateTime = CDate(TaetigkeitTable.Rows(0)("StartTime"))
             Dim sEndTime As DateTime = CDate(TaetigkeitTable.Rows(0)("EndTime"))
-
-            Dim tblPositionArticle = articleTable.Clone
 
             sStartTime.AddMilliseconds(-sStartTime.Millisecond)
             sEndTime.AddMilliseconds(-sEndTime.Millisecond)
@@ -469,37 +477,7 @@ Partial Public Class ActivityForm
                             RBControl.LogManager.logError(ex, "Could not save ActivityAssignments", True)
                             setStatusMessage("Die Tätigkeitenzuweisung konnte nicht abgespeichert werden.", StatusType.ErrorMessage)
                         End Try
-                        ' Each changed material row is copied alone into tblPositionArticle and
-                        ' written according to its row state. Unchanged rows, including every row
-                        ' loaded by the constructor, are skipped. ImportRow keeps the row state
-                        ' and original values, so a Deleted row still carries its original values.
-                        For Each dr As DataRow In articleTable.Rows
-                            If dr.RowState = DataRowState.Added Then
-                                dr("ActivityID") = MyID
-                                tblPositionArticle.Rows.Clear()
-                                tblPositionArticle.ImportRow(dr)
-                                ' The third argument to writeTableHoldConn is False only for the
-                                ' row at the last index of articleTable, whatever that row's
-                                ' state.
-                                If articleTable.Rows.IndexOf(dr) = articleTable.Rows.Count - 1 Then
-                                    DataBase.writeTableHoldConn(tblPositionArticle, "dbo.ActivityArticle", False, Nothing)
-                                Else
-                                    DataBase.writeTableHoldConn(tblPositionArticle, "dbo.ActivityArticle", True, Nothing)
-                                End If
-                                ' The written row (with its new key) replaces the pending one.
-                                dr.ItemArray = tblPositionArticle.Rows(0).ItemArray
-                            ElseIf dr.RowState = DataRowState.Modified Then
-                                tblPositionArticle.Rows.Clear()
-                                tblPositionArticle.ImportRow(dr)
-                                DataBase.UpdateTable(tblPositionArticle, "dbo.ActivityArticle")
-                            ElseIf dr.RowState = DataRowState.Deleted Then
-                                tblPositionArticle.Rows.Clear()
-                                tblPositionArticle.ImportRow(dr)
-                                DataBase.DeleteTable(tblPositionArticle, "dbo.ActivityArticle")
-                            End If
-                        Next
-                        ' Written rows are no longer pending, so the next save does not write them again.
-                        articleTable.AcceptChanges()
+                        SaveArticles()
                         setStatusMessage("Die Tätigkeit wurde abgespeichert.", StatusType.SuccessMessage)
                     Else
                         setStatusMessage("Die Tätigkeit konnte nicht abgespeichert werden.", StatusType.ErrorMessage)
@@ -512,6 +490,7 @@ Partial Public Class ActivityForm
                     ' become Assignment objects now.
                     MyID = DataBase.WriteTable(TaetigkeitTable, "dbo.Activity")
                     If MyID <> 0 Then
+                        SaveArticles()
                         Try
                             For Each chk As CheckBox In cboAssignment.Items
                                 If chk.IsChecked Then HandleCheck(chk, Nothing)
@@ -537,6 +516,43 @@ Partial Public Class ActivityForm
         Catch ex As Exception
             RBControl.LogManager.logFatalError(ex, "Error in save_click")
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Each changed material row is copied alone into tblPositionArticle and written according to
+    ''' its row state. Unchanged rows, including every row loaded by the constructor, are skipped.
+    ''' ImportRow keeps the row state and original values, so a Deleted row still carries its
+    ''' original values.
+    ''' </summary>
+    Private Sub SaveArticles()
+        Dim tblPositionArticle = articleTable.Clone
+        For Each dr As DataRow In articleTable.Rows
+            If dr.RowState = DataRowState.Added Then
+                dr("ActivityID") = MyID
+                tblPositionArticle.Rows.Clear()
+                tblPositionArticle.ImportRow(dr)
+                ' The third argument to writeTableHoldConn is False only for the
+                ' row at the last index of articleTable, whatever that row's
+                ' state.
+                If articleTable.Rows.IndexOf(dr) = articleTable.Rows.Count - 1 Then
+                    DataBase.writeTableHoldConn(tblPositionArticle, "dbo.ActivityArticle", False, Nothing)
+                Else
+                    DataBase.writeTableHoldConn(tblPositionArticle, "dbo.ActivityArticle", True, Nothing)
+                End If
+                ' The written row (with its new key) replaces the pending one.
+                dr.ItemArray = tblPositionArticle.Rows(0).ItemArray
+            ElseIf dr.RowState = DataRowState.Modified Then
+                tblPositionArticle.Rows.Clear()
+                tblPositionArticle.ImportRow(dr)
+                DataBase.UpdateTable(tblPositionArticle, "dbo.ActivityArticle")
+            ElseIf dr.RowState = DataRowState.Deleted Then
+                tblPositionArticle.Rows.Clear()
+                tblPositionArticle.ImportRow(dr)
+                DataBase.DeleteTable(tblPositionArticle, "dbo.ActivityArticle")
+            End If
+        Next
+        ' Written rows are no longer pending, so the next save does not write them again.
+        articleTable.AcceptChanges()
     End Sub
 
     ''' <summary>
@@ -567,8 +583,6 @@ Partial Public Class ActivityForm
             Dim sStartTime As DateTime = CDate(TaetigkeitTable.Rows(0)("StartTime"))
             Dim sEndTime As DateTime = CDate(TaetigkeitTable.Rows(0)("EndTime"))
 
-            Dim tblPositionArticle = articleTable.Clone
-
             sStartTime.AddMilliseconds(-sStartTime.Millisecond)
             sEndTime.AddMilliseconds(-sEndTime.Millisecond)
             TaetigkeitTable.Rows(0)("NetTime") =
@@ -582,26 +596,7 @@ Partial Public Class ActivityForm
                 If MyID <> 0 Then
                     If DataBase.UpdateTable(TaetigkeitTable, "dbo.Activity") Then
 
-                        For Each dr As DataRow In articleTable.Rows
-                            If dr.RowState = DataRowState.Added Then
-                                dr("ActivityID") = MyID
-                                tblPositionArticle.Rows.Clear()
-                                tblPositionArticle.ImportRow(dr)
-                                If articleTable.Rows.IndexOf(dr) = articleTable.Rows.Count - 1 Then
-                                    DataBase.writeTableHoldConn(tblPositionArticle, "dbo.ActivityArticle", False, Nothing)
-                                Else
-                                    DataBase.writeTableHoldConn(tblPositionArticle, "dbo.ActivityArticle", True, Nothing)
-                                End If
-                            ElseIf dr.RowState = DataRowState.Modified Then
-                                tblPositionArticle.Rows.Clear()
-                                tblPositionArticle.ImportRow(dr)
-                                DataBase.UpdateTable(tblPositionArticle, "dbo.ActivityArticle")
-                            ElseIf dr.RowState = DataRowState.Deleted Then
-                                tblPositionArticle.Rows.Clear()
-                                tblPositionArticle.ImportRow(dr)
-                                DataBase.DeleteTable(tblPositionArticle, "dbo.ActivityArticle")
-                            End If
-                        Next
+                        SaveArticles()
 
                         Try
 
@@ -621,6 +616,7 @@ Partial Public Class ActivityForm
                     TaetigkeitTable.Rows(0).AcceptChanges()
                     MyID = DataBase.WriteTable(TaetigkeitTable, "dbo.Activity")
                     If MyID <> 0 Then
+                        SaveArticles()
                         ' Assignments are saved only for a positive ID; any other non-zero result
                         ' still closes the window.
                         If MyID > 0 Then
@@ -889,7 +885,9 @@ Partial Public Class ActivityForm
                 End Function)
             ' An assignment without accessRightID has never been stored and is dropped from the
             ' list; a stored one is marked deleted instead.
-            If IsNothing(assigned.accessRightID) OrElse assigned.accessRightID = 0 Then
+            If IsNothing(assigned) Then
+                ' A user ticked before the first save has no assignment yet and is left alone.
+            ElseIf IsNothing(assigned.accessRightID) OrElse assigned.accessRightID = 0 Then
                 Me.activityAssignments.Remove(assigned)
             Else
                 assigned.Delete()
@@ -1212,7 +1210,7 @@ Partial Public Class ActivityForm
                 If Not txtText.Text.Contains("{" & DGV.Item("Value") & "}") Then
                     txtText.Text += "{" & DGV.Item("Value") & "}"
                 End If
-                popup_C.IsOpen = False
+                popupTagCloud.IsOpen = False
             End If
         End If
     End Sub

@@ -50,7 +50,7 @@ Public Class TicketWindow
 
             ' Fügen Sie Initialisierungen nach dem InitializeComponent()-Aufruf hinzu.
             Me.CommandBindings.Add(New CommandBinding(ApplicationCommands.Close, AddressOf ApplicationCloseExecuted))
-            Me.CommandBindings.Add(New CommandBinding(ApplicationCommands.Save, AddressOf rbbtnSave_Click))
+            Me.CommandBindings.Add(New CommandBinding(ApplicationCommands.Save, AddressOf rbbtnSave_Click, Sub(s, a) a.CanExecute = rbbtnSave.IsEnabled))
             Dim cBrush As System.Windows.Media.BrushConverter = New System.Windows.Media.BrushConverter()
             ' bbColor must exist before IsExpanded is set, since that raises
             ' expActivities_Expanded, which assigns it as the border brush.
@@ -258,6 +258,16 @@ Public Class TicketWindow
     ''' </summary>
     Private Sub ApplicationCloseExecuted(sender As Object, e As ExecutedRoutedEventArgs)
         Me.Close()
+    End Sub
+
+    ''' <summary>Opens the options dialog, as the main window's menu does.</summary>
+    Private Sub menuBtnOptions_Click(sender As Object, e As RoutedEventArgs) Handles menuBtnOptions.Click
+        Try
+            Dim fOptions As New TroubleTicketOptions(config)
+            fOptions.ShowDialog()
+        Catch ex As Exception
+            LogManager.logError(ex, sender.ToString, True)
+        End Try
     End Sub
 
     ''' <summary>

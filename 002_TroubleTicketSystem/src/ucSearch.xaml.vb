@@ -63,7 +63,7 @@ Public Class ucSearch
 
             For Each ds As Object In BorGrid.Children
                 If ds.name = "leftMiddleCont" Then
-                    ds.Margin.Left = 22
+                    ds.Margin = New Thickness(22, ds.Margin.Top, ds.Margin.Right, ds.Margin.Bottom)
                 End If
 
                 If ds.Name = "leftContDelete" Then
@@ -422,7 +422,7 @@ Public Class ucSearch
 
                 For Each ds In LastBorderGrid.Children
                     If ds.Name = "leftMiddleCont" Then
-                        ds.Margin.Left += 22
+                        ds.Margin = New Thickness(ds.Margin.Left + 22, ds.Margin.Top, ds.Margin.Right, ds.Margin.Bottom)
                     End If
 
                     If ds.Name = "rightMiddleCont" Then
@@ -446,7 +446,7 @@ Public Class ucSearch
 
                 For Each ds In SndLastBorderGrid.Children
                     If ds.Name = "leftMiddleCont" And stackPnlFilters.Children.Count = 2 Then
-                        ds.Margin.Left += 22
+                        ds.Margin = New Thickness(ds.Margin.Left + 22, ds.Margin.Top, ds.Margin.Right, ds.Margin.Bottom)
                     End If
 
                     If ds.Name = "leftContDelete" Then
@@ -471,7 +471,7 @@ Public Class ucSearch
                     End If
 
                     If ds.name = "leftMiddleCont" Then
-                        ds.Margin.Left -= 22
+                        ds.Margin = New Thickness(ds.Margin.Left - 22, ds.Margin.Top, ds.Margin.Right, ds.Margin.Bottom)
                     End If
 
                     ' Only the last row keeps the add button. The previous last row gains a
