@@ -154,9 +154,13 @@ Public Class DataBaseTests
         Assert.True(changed)
     End Sub
 
-    ''' <summary>A write while the server cannot be reached is kept in dsData and the offline file, and written later.</summary>
+    ''' <summary>
+    ''' Changes made while the server cannot be reached (TicketWindow writes a ticket and saves it
+    ''' again, ActivityForm writes an activity for it, frmOptionen writes its pending billing type)
+    ''' are kept in dsData and the offline file, and written later with the keys the server gives.
+    ''' </summary>
     <Fact>
-    Public Sub OfflineWriteIsKeptAndMadeLater()
+    Public Sub OfflineChangesAreKeptAndMadeLaterWithTheStoredKeys()
         Dim db As TroubleTicketDB = TestDatabase.Create()
         Dim offline As String = Nothing, online As Boolean = False
         Dim offHandler As DataBaseManager.connectionStringOfflineEventHandler = Sub(cs) offline = cs
@@ -168,13 +172,20 @@ Public Class DataBaseTests
         Try
             TestDatabase.Execute($"ALTER DATABASE {dbName} ALLOW_CONNECTIONS false", server)
             NpgsqlConnection.ClearAllPools()
-            Dim t As DataTable = db.getTable("Dictionary").Clone()
-            t.Rows.Add(Nothing, "TagCloudActivity", "Tags for Activity", "offline")
-            Dim tempID As Integer = db.WriteTable(t, "dbo.Dictionary")
+            Dim ticket As DataTable = db.getTable("Ticket").Clone()
+            ticket.Rows.Add(Nothing, 50000, 50000, "offline", "", Now.AddHours(1), db.getStateID("Ticket", True), False, True)
+            Dim tempID As Integer = db.WriteTable(ticket, "dbo.Ticket")
             Assert.Equal(TestDatabase.ConnectionString, offline)
-            Dim kept As DataRow = db.getTable("Dictionary").Select("Value = 'offline'").Single()
             Assert.InRange(tempID, Integer.MinValue, -1)
-            Assert.Equal(tempID, kept(0))
+            Dim kept As DataRow = db.getTable("Ticket").Rows.Find(tempID)
+            ticket.Rows(0)("Description") = "geändert"
+            Assert.True(db.UpdateTable(ticket, "dbo.Ticket"))
+            Dim activity As DataTable = db.getTable("Activity").Clone()
+            activity.Rows.Add(Nothing, tempID, 50000)
+            Assert.InRange(db.WriteTable(activity, "dbo.Activity"), Integer.MinValue, -1)
+            db.getTable("BillingArticle").Rows.Add(Nothing, 3, "AE-1", "Stunde")
+            db.WriteTable(New DataView(db.getTable("BillingArticle")) With {.RowStateFilter = DataViewRowState.Added}.ToTable(), "dbo.BillingArticle")
+            Assert.Equal(1, db.getTable("BillingArticle").Rows.Count)
             DataBaseManager.CheckForOfflineData("TroubleTicketSystem")
             Assert.True(DataBaseManager.offlineDataAvailable)
 
@@ -185,8 +196,9 @@ Public Class DataBaseTests
             DataBaseManager.MakeOfflineChanges("TroubleTicketSystem")
             Assert.True(online)
             Assert.False(DataBaseManager.offlineDataAvailable)
-            Assert.Equal(kept(0), TestDatabase.Execute("SELECT ""DictionaryID"" FROM dbo.""Dictionary"" WHERE ""Value"" = 'offline'"))
-            Assert.Same(kept, db.getTable("Dictionary").Rows.Find(kept(0)))
+            Assert.Equal($"{kept(0)} geändert", TestDatabase.Execute("SELECT string_agg(""TicketID"" || ' ' || ""Description"", ',') FROM dbo.""Ticket"""))
+            Assert.Equal(kept(0), TestDatabase.Execute("SELECT ""TicketID"" FROM dbo.""Activity"""))
+            Assert.Same(kept, db.getTable("Ticket").Rows.Find(kept(0)))
         Finally
             TestDatabase.Execute($"ALTER DATABASE {dbName} ALLOW_CONNECTIONS true", server)
             RemoveHandler DataBaseManager.connectionStringOffline, offHandler

@@ -64,15 +64,31 @@ Namespace DBs
             offlineDataAvailable = readOffline(ns).Rows.Count > 0
         End Sub
 
-        ''' <summary>Writes the kept changes in order; stops (keeping the rest) when the server cannot be reached.</summary>
+        ''' <summary>
+        ''' Writes the kept changes in order; stops (keeping the rest) when the server cannot be reached.
+        ''' The temporary key of a row that a replayed write stored is replaced, in the changes after
+        ''' it, by the key the server gave (see keyTable).
+        ''' </summary>
         Public Shared Sub MakeOfflineChanges(ns As String)
             SyncLock dataBases
                 Dim changes As DataTable = readOffline(ns)
+                Dim storedKeys As New Dictionary(Of String, Object)
                 While changes.Rows.Count > 0
                     Dim change As DataRow = changes.Rows(0)
                     Dim t As New DataTable
                     t.ReadXml(New StringReader(CStr(change("Data"))))
+                    Dim stored As Object = Nothing
+                    For Each r As DataRow In t.Rows
+                        For Each c As DataColumn In t.Columns
+                            If storedKeys.TryGetValue(keyTable(r, c) & ":" & r(c).ToString(), stored) Then r(c) = stored
+                        Next
+                    Next
+                    Dim tempKeys = (From r As DataRow In t.Rows Select t.TableName & ":" & r(0).ToString()).ToList()
                     Dim result As Integer = DataBase(ns).execute(CStr(change("Operation")), t, CStr(change("DbTable")), False, True)
+                    ' A replayed write puts the stored keys into the rows of t.
+                    For i As Integer = 0 To tempKeys.Count - 1
+                        If CStr(change("Operation")) = "Write" Then storedKeys(tempKeys(i)) = t.Rows(i)(0)
+                    Next
                     If result < 0 Then Exit While
                     If result = 0 Then LogManager.logError(Nothing, $"Offline-Änderung {change("Operation")} {change("DbTable")} konnte nicht geschrieben werden und wird verworfen.", True)
                     changes.Rows.Remove(change)
@@ -82,6 +98,18 @@ Namespace DBs
                 If Not offlineDataAvailable Then RaiseEvent allOnline()
             End SyncLock
         End Sub
+
+        ''' <summary>The table whose key column c of a kept row holds (its own key, Activity.TicketID, ActivityArticle.ActivityID, AppointmentRelation.AppointmentID, Assignment.ObjectID); Nothing for other columns.</summary>
+        Private Shared Function keyTable(r As DataRow, c As DataColumn) As String
+            If c.Ordinal = 0 Then Return c.Table.TableName
+            Select Case c.Table.TableName & "." & c.ColumnName
+                Case "Activity.TicketID" : Return "Ticket"
+                Case "ActivityArticle.ActivityID" : Return "Activity"
+                Case "AppointmentRelation.AppointmentID" : Return "Appointment"
+                Case "Assignment.ObjectID" : Return CStr(r("TableName"))
+            End Select
+            Return Nothing
+        End Function
 
         Friend Shared Sub reportConnection(connectionString As String, reached As Boolean)
             If reached And isOffline Then

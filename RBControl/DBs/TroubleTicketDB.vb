@@ -252,7 +252,7 @@ Namespace DBs
 
         ''' <summary>
         ''' Applies a change that cannot reach the server to dsData (a written row gets a temporary
-        ''' negative key there and in t, unless it is a pending row of dsData that has one) and keeps
+        ''' negative key there and in t, unless it is, or copies, a pending row of dsData) and keeps
         ''' it, with those keys, in the offline file. Returns the last temporary key (Write), else -1.
         ''' </summary>
         Private Function keepOffline(op As String, t As DataTable, dbTable As String) As Integer
@@ -271,7 +271,8 @@ Namespace DBs
                 ElseIf op = "Update" Then
                     storeRow(table, copy(key), values)
                 ElseIf getTable(table) IsNot Nothing Then
-                    If r.Table IsNot getTable(table) Then r(key) = getTable(table).NewRow()(key)
+                    Dim pending As DataRow = getTable(table).Rows.Find(r(key))
+                    If r.Table IsNot getTable(table) AndAlso (pending Is Nothing OrElse pending.RowState <> DataRowState.Added) Then r(key) = getTable(table).NewRow()(key)
                     values(key) = r(key)
                     storeRow(table, r(key), values)
                     copy(key) = r(key)
