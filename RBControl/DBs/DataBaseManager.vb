@@ -83,14 +83,17 @@ Namespace DBs
                             If storedKeys.TryGetValue(keyTable(r, c) & ":" & r(c).ToString(), stored) Then r(c) = stored
                         Next
                     Next
+                    Dim op As String = CStr(change("Operation"))
                     Dim tempKeys = (From r As DataRow In t.Rows Select t.TableName & ":" & r(0).ToString()).ToList()
-                    Dim result As Integer = DataBase(ns).execute(CStr(change("Operation")), t, CStr(change("DbTable")), False, True)
+                    Dim result As Integer = DataBase(ns).execute(op, t, CStr(change("DbTable")), False, True)
                     ' A replayed write puts the stored keys into the rows of t.
-                    For i As Integer = 0 To tempKeys.Count - 1
-                        If CStr(change("Operation")) = "Write" Then storedKeys(tempKeys(i)) = t.Rows(i)(0)
-                    Next
+                    If op = "Write" Then
+                        For i As Integer = 0 To tempKeys.Count - 1
+                            storedKeys(tempKeys(i)) = t.Rows(i)(0)
+                        Next
+                    End If
                     If result < 0 Then Exit While
-                    If result = 0 Then LogManager.logError(Nothing, $"Offline-Änderung {change("Operation")} {change("DbTable")} konnte nicht geschrieben werden und wird verworfen.", True)
+                    If result = 0 Then LogManager.logError(Nothing, $"Offline-Änderung {op} {change("DbTable")} konnte nicht geschrieben werden und wird verworfen.", True)
                     changes.Rows.Remove(change)
                     writeOffline(ns, changes)
                 End While
