@@ -1,4 +1,5 @@
 Imports Npgsql
+Imports RBControl
 Imports RBControl.DBs
 
 Public Class DataBaseTests
@@ -156,8 +157,9 @@ Public Class DataBaseTests
 
     ''' <summary>
     ''' Changes made while the server cannot be reached (TicketWindow writes a ticket and saves it
-    ''' again, ActivityForm writes an activity for it, frmOptionen writes its pending billing type)
-    ''' are kept in dsData and the offline file, and written later with the keys the server gives.
+    ''' again, ActivityForm writes an activity and the ticket window an appointment for it,
+    ''' frmOptionen writes its pending billing type) are kept in dsData and the offline file, and
+    ''' written later with the keys the server gives.
     ''' </summary>
     <Fact>
     Public Sub OfflineChangesAreKeptAndMadeLaterWithTheStoredKeys()
@@ -183,6 +185,7 @@ Public Class DataBaseTests
             Dim activity As DataTable = db.getTable("Activity").Clone()
             activity.Rows.Add(Nothing, tempID, 50000)
             Assert.InRange(db.WriteTable(activity, "dbo.Activity"), Integer.MinValue, -1)
+            Assert.InRange(New Appointment("offline", "", Now, Now, Nothing) With {.referencedID = tempID.ToString, .referencedTable = "Ticket"}.Save(), Integer.MinValue, -1)
             db.getTable("BillingArticle").Rows.Add(Nothing, 3, "AE-1", "Stunde")
             db.WriteTable(New DataView(db.getTable("BillingArticle")) With {.RowStateFilter = DataViewRowState.Added}.ToTable(), "dbo.BillingArticle")
             Assert.Equal(1, db.getTable("BillingArticle").Rows.Count)
@@ -198,6 +201,7 @@ Public Class DataBaseTests
             Assert.False(DataBaseManager.offlineDataAvailable)
             Assert.Equal($"{kept(0)} geändert", TestDatabase.Execute("SELECT string_agg(""TicketID"" || ' ' || ""Description"", ',') FROM dbo.""Ticket"""))
             Assert.Equal(kept(0), TestDatabase.Execute("SELECT ""TicketID"" FROM dbo.""Activity"""))
+            Assert.Equal(kept(0).ToString, TestDatabase.Execute("SELECT ""ReferencedID"" FROM dbo.""Appointment"""))
             Assert.Same(kept, db.getTable("Ticket").Rows.Find(kept(0)))
         Finally
             TestDatabase.Execute($"ALTER DATABASE {dbName} ALLOW_CONNECTIONS true", server)

@@ -183,6 +183,9 @@ Public Class TicketWindow
                 rbbtnNewAppointment.IsEnabled = False
 
                 Dim row As DataRow = TicketTable.NewRow
+                row("Details") = ""
+                row("Invoiced") = False
+                row("Billable") = True
                 TicketTable.Rows.Add(row)
 
                 Title = "Neues Ticket anlegen"

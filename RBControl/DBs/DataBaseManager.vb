@@ -102,7 +102,7 @@ Namespace DBs
             End SyncLock
         End Sub
 
-        ''' <summary>The table whose key column c of a kept row holds (its own key, Activity.TicketID, ActivityArticle.ActivityID, AppointmentRelation.AppointmentID, Assignment.ObjectID); Nothing for other columns.</summary>
+        ''' <summary>The table whose key column c of a kept row holds (its own key, Activity.TicketID, ActivityArticle.ActivityID, AppointmentRelation.AppointmentID, Assignment.ObjectID, Appointment.ReferencedID); Nothing for other columns.</summary>
         Private Shared Function keyTable(r As DataRow, c As DataColumn) As String
             If c.Ordinal = 0 Then Return c.Table.TableName
             Select Case c.Table.TableName & "." & c.ColumnName
@@ -110,6 +110,7 @@ Namespace DBs
                 Case "ActivityArticle.ActivityID" : Return "Activity"
                 Case "AppointmentRelation.AppointmentID" : Return "Appointment"
                 Case "Assignment.ObjectID" : Return CStr(r("TableName"))
+                Case "Appointment.ReferencedID" : Return r("ReferencedTable").ToString()
             End Select
             Return Nothing
         End Function
