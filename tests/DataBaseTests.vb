@@ -157,7 +157,7 @@ Public Class DataBaseTests
 
     ''' <summary>
     ''' Changes made while the server cannot be reached (TicketWindow writes a ticket and saves it
-    ''' again, ActivityForm writes an activity and the ticket window an appointment for it,
+    ''' again, ActivityForm writes an activity and the ticket window an appointment with its user,
     ''' frmOptionen writes its pending billing type) are kept in dsData and the offline file, and
     ''' written later with the keys the server gives.
     ''' </summary>
@@ -171,6 +171,10 @@ Public Class DataBaseTests
         AddHandler DataBaseManager.allOnline, onHandler
         Dim dbName As String = New NpgsqlConnectionStringBuilder(TestDatabase.ConnectionString).Database
         Dim server As String = Environment.GetEnvironmentVariable("TTS_TEST_SERVER")
+        Dim users As DataTable = db.getTable("Users").Clone()
+        users.Rows.Add(Nothing, "Eva Muster", "EM", "emuster")
+        Dim usersID As Integer = db.WriteTable(users, "dbo.Users")
+        ACLs.ACLManager.InitializeACL("TroubleTicketSystem")
         Try
             TestDatabase.Execute($"ALTER DATABASE {dbName} ALLOW_CONNECTIONS false", server)
             NpgsqlConnection.ClearAllPools()
@@ -185,7 +189,8 @@ Public Class DataBaseTests
             Dim activity As DataTable = db.getTable("Activity").Clone()
             activity.Rows.Add(Nothing, tempID, 50000)
             Assert.InRange(db.WriteTable(activity, "dbo.Activity"), Integer.MinValue, -1)
-            Assert.InRange(New Appointment("offline", "", Now, Now, Nothing) With {.referencedID = tempID.ToString, .referencedTable = "Ticket"}.Save(), Integer.MinValue, -1)
+            Dim assignment As New ACLs.Assignment(ACLs.ACLManager.getUserObject("TroubleTicketSystem", usersID), tempID, "Ticket", "TroubleTicketSystem", -1)
+            Assert.InRange(New Appointment("offline", "", Now, Now, CalendarManager.TranslateAssignmentsToCalendarAssignments(New List(Of ACLs.Assignment) From {assignment})) With {.referencedID = tempID.ToString, .referencedTable = "Ticket"}.Save(), Integer.MinValue, -1)
             db.getTable("BillingArticle").Rows.Add(Nothing, 3, "AE-1", "Stunde")
             db.WriteTable(New DataView(db.getTable("BillingArticle")) With {.RowStateFilter = DataViewRowState.Added}.ToTable(), "dbo.BillingArticle")
             Assert.Equal(1, db.getTable("BillingArticle").Rows.Count)
@@ -202,6 +207,7 @@ Public Class DataBaseTests
             Assert.Equal($"{kept(0)} geändert", TestDatabase.Execute("SELECT string_agg(""TicketID"" || ' ' || ""Description"", ',') FROM dbo.""Ticket"""))
             Assert.Equal(kept(0), TestDatabase.Execute("SELECT ""TicketID"" FROM dbo.""Activity"""))
             Assert.Equal(kept(0).ToString, TestDatabase.Execute("SELECT ""ReferencedID"" FROM dbo.""Appointment"""))
+            Assert.Equal($"{TestDatabase.Execute("SELECT ""AppointmentID"" FROM dbo.""Appointment""")} {usersID}", TestDatabase.Execute("SELECT string_agg(""AppointmentID"" || ' ' || ""UsersID"", ',') FROM dbo.""AppointmentRelation"""))
             Assert.Same(kept, db.getTable("Ticket").Rows.Find(kept(0)))
         Finally
             TestDatabase.Execute($"ALTER DATABASE {dbName} ALLOW_CONNECTIONS true", server)

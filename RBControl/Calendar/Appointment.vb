@@ -19,13 +19,13 @@ Public Class Appointment
         Me.relations = If(rel, New List(Of AppointmentRelation))
     End Sub
 
-    ''' <summary>Stores the appointment and its users; returns its new ID, 0 when it was not stored.</summary>
+    ''' <summary>Stores the appointment and its users; returns its new ID (offline the temporary negative key), 0 when it was not stored.</summary>
     Public Function Save() As Integer
         Dim db As DBs.TroubleTicketDB = DBs.DataBaseManager.DataBase(ACLs.TroubleTicketACL.RootNameSpace)
         Dim t As DataTable = db.getTable("Appointment").Clone
         t.Rows.Add(Nothing, subject, details, startTime, endTime, referencedTable, referencedID)
         Dim id As Integer = db.WriteTable(t, "dbo.Appointment")
-        If id > 0 AndAlso relations.Count > 0 Then
+        If id <> 0 AndAlso relations.Count > 0 Then
             Dim rel As DataTable = db.getTable("AppointmentRelation").Clone
             For Each r In relations
                 rel.Rows.Add(Nothing, id, r.usersID)
