@@ -94,6 +94,8 @@ Public Class DataBaseTests
         billing.Rows.Add(Nothing, 3, "AE-2", "Anfahrt")
         Dim added As New DataView(billing) With {.RowStateFilter = DataViewRowState.Added}
         Assert.True(db.WriteTable(added.ToTable(), "dbo.BillingArticle") > 0)
+        ' Stored rows are accepted at once, so frmOptionen's RejectChanges after a later failed batch keeps them.
+        Assert.True(billing.Rows.Cast(Of DataRow).All(Function(r) r.RowState = DataRowState.Unchanged))
         billing.AcceptChanges()
         Assert.Equal(2, billing.Rows.Count)
         Assert.Equal(2L, TestDatabase.Execute("SELECT count(*) FROM dbo.""BillingArticle"" WHERE ""UsersID"" = 3"))

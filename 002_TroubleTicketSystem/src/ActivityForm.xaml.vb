@@ -350,10 +350,16 @@ Partial Public Class ActivityForm
     End Sub
 
     Private Sub frmActivity_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
-        ' Only Ctrl alone plus S triggers a save; Ctrl+Shift+S does not.
-        If (Keyboard.Modifiers = ModifierKeys.Control) And e.Key = Key.S Then
+        ' Only Ctrl alone plus S triggers a save, and only while the Save button is enabled;
+        ' Ctrl+Shift+S does not.
+        If (Keyboard.Modifiers = ModifierKeys.Control) And e.Key = Key.S AndAlso rbbtnSave.IsEnabled Then
             rbbtnSave_Click(Me, e)
         End If
+    End Sub
+
+    ''' <summary>The stopwatch ends with the window, so its ticks no longer reach a closed window.</summary>
+    Private Sub frmActivity_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+        tTimer.Stop()
     End Sub
 
 #Region "CloseCommand"
@@ -399,21 +405,21 @@ Partial Public Class ActivityForm
             Case StatusType.ErrorMessage
                 tblStatus.Text = Statusmessage
                 tblStatus.Foreground = Brushes.Red
-                StatusBar.Items.Add(Statusmessage)
+                StatusBar.Items.Add(tblStatus)
                 tmeClearStatus.Interval = 6000
                 tmeClearStatus.Start()
             Case StatusType.InformationMessage
                 tblStatus.Text = Statusmessage
                 tblStatus.TextTrimming = TextTrimming.WordEllipsis
                 tblStatus.Foreground = Brushes.Blue
-                StatusBar.Items.Add(Statusmessage)
+                StatusBar.Items.Add(tblStatus)
                 tmeClearStatus.Interval = 2000
                 tmeClearStatus.Start()
             Case StatusType.SuccessMessage
                 tblStatus.Text = Statusmessage
                 tblStatus.TextTrimming = TextTrimming.WordEllipsis
                 tblStatus.Foreground = Brushes.Green
-                StatusBar.Items.Add(Statusmessage)
+                StatusBar.Items.Add(tblStatus)
                 tmeClearStatus.Interval = 2000
                 tmeClearStatus.Start()
         End Select
@@ -684,9 +690,9 @@ Partial Public Class ActivityForm
                 If IsNumeric(txtFilterTickets.Text) Then
                     DGView.CustomFilter = "TicketID = " & txtFilterTickets.Text
                 Else
-                    ' Without * wildcards, LIKE matches only a whole Description or Details value.
+                    ' The * wildcards match the text anywhere in Description or Details.
                     ' Single quotes are doubled so they stay inside the filter literal.
-                    DGView.CustomFilter = "Description LIKE '" & txtFilterTickets.Text.Replace("'", "''") & "' or Details LIKE '" & txtFilterTickets.Text.Replace("'", "''") & "'"
+                    DGView.CustomFilter = "Description LIKE '*" & txtFilterTickets.Text.Replace("'", "''") & "*' or Details LIKE '*" & txtFilterTickets.Text.Replace("'", "''") & "*'"
                 End If
             End If
 
@@ -782,7 +788,7 @@ Partial Public Class ActivityForm
             If IsNumeric(txtFilterTickets.Text) Then
                 DGView.CustomFilter = "TicketID = " & txtFilterTickets.Text
             Else
-                DGView.CustomFilter = "Description LIKE '" & txtFilterTickets.Text.Replace("'", "''") & "' or Details LIKE '" & txtFilterTickets.Text.Replace("'", "''") & "'"
+                DGView.CustomFilter = "Description LIKE '*" & txtFilterTickets.Text.Replace("'", "''") & "*' or Details LIKE '*" & txtFilterTickets.Text.Replace("'", "''") & "*'"
             End If
         Else
             DGView.CustomFilter = ""
@@ -937,9 +943,9 @@ Partial Public Class ActivityForm
     End Sub
 
     Private Sub txtCustomerNo_TextChanged(sender As Object, e As TextChangedEventArgs) Handles txtCustomerNo.TextChanged
-        ' Only numeric text that matches a customer updates the row; otherwise the row keeps its
+        ' Only a whole number that matches a customer updates the row; otherwise the row keeps its
         ' CustomerID.
-        If txtCustomerNo.Text <> "" And IsNumeric(txtCustomerNo.Text) Then
+        If txtCustomerNo.Text <> "" And Integer.TryParse(txtCustomerNo.Text, Nothing) Then
             Dim tbl() As DataRow = DataBase.getTable("Customer").Select("[CustomerID] = " & txtCustomerNo.Text)
             If tbl.Count > 0 Then
                 Dim tbc As TextBlock = New TextBlock

@@ -110,8 +110,9 @@ Public Class ActivityWindow
     End Sub
 
     Private Sub frmTaetigkeit_KeyDown(sender As Object, e As KeyEventArgs)
-        ' Keyboard.Modifiers must equal Control exactly, so Ctrl+Shift+S does not save.
-        If Keyboard.Modifiers = ModifierKeys.Control And e.Key = Key.S Then
+        ' Keyboard.Modifiers must equal Control exactly, so Ctrl+Shift+S does not save, and the
+        ' Save button must be enabled.
+        If Keyboard.Modifiers = ModifierKeys.Control And e.Key = Key.S AndAlso rbbtnSave.IsEnabled Then
             rbbtnSave_Click(Me, e)
         End If
     End Sub
@@ -157,21 +158,21 @@ Public Class ActivityWindow
             Case StatusType.ErrorMessage
                 tb.Text = Statusmessage
                 tb.Foreground = System.Windows.Media.Brushes.Red
-                StatusBar.Items.Add(Statusmessage)
+                StatusBar.Items.Add(tb)
                 tmeClearStatus.Interval = 6000
                 tmeClearStatus.Start()
             Case StatusType.InformationMessage
                 tb.Text = Statusmessage
                 tb.TextTrimming = TextTrimming.WordEllipsis
                 tb.Foreground = System.Windows.Media.Brushes.Blue
-                StatusBar.Items.Add(Statusmessage)
+                StatusBar.Items.Add(tb)
                 tmeClearStatus.Interval = 2000
                 tmeClearStatus.Start()
             Case StatusType.SuccessMessage
                 tb.Text = Statusmessage
                 tb.TextTrimming = TextTrimming.WordEllipsis
                 tb.Foreground = System.Windows.Media.Brushes.Green
-                StatusBar.Items.Add(Statusmessage)
+                StatusBar.Items.Add(tb)
                 tmeClearStatus.Interval = 2000
                 tmeClearStatus.Start()
         End Select
@@ -234,6 +235,8 @@ Public Class ActivityWindow
                                 Else
                                     DataBase.writeTableHoldConn(articleTable_tmp, "dbo.ActivityArticle", True, Nothing)
                                 End If
+                                ' The written row (with its new key) replaces the pending one.
+                                TaetigkeitArticle.ItemArray = articleTable_tmp.Rows(0).ItemArray
 
                             ElseIf TaetigkeitArticle.RowState = DataRowState.Modified Then
                                 'Update
@@ -250,6 +253,8 @@ Public Class ActivityWindow
 
                             End If
                         Next
+                        ' Written rows are no longer pending, so the next save does not write them again.
+                        articleTable.AcceptChanges()
                         setStatusMessage("Die Tätigkeit wurde abgespeichert.", StatusType.SuccessMessage)
                     Else
                         setStatusMessage("Die Tätigkeit konnte nicht abgespeichert werden.", StatusType.ErrorMessage)
@@ -259,6 +264,13 @@ Public Class ActivityWindow
                     MyID = DataBase.WriteTable(TaetigkeitTable, "dbo.Activity")
 
                     If MyID <> 0 Then
+                        ' The articles added before the first save are all new: they are written
+                        ' with the new ID.
+                        For Each TaetigkeitArticle As DataRow In articleTable.Rows
+                            TaetigkeitArticle.Item("ActivityID") = MyID
+                        Next
+                        If articleTable.Rows.Count > 0 Then DataBase.WriteTable(articleTable, "dbo.ActivityArticle")
+                        articleTable.AcceptChanges()
                         setStatusMessage("Neue Tätigkeit angelegt.", StatusType.SuccessMessage)
                     Else
                         Dim tb As TextBlock = New TextBlock
@@ -318,7 +330,7 @@ Public Class ActivityWindow
                 Else
                     ' Single quotes are doubled so the text cannot end the string literal in
                     ' the filter expression.
-                    DGView.CustomFilter = "Description LIKE '" & txtFilterTickets.Text.Replace("'", "''") & "' or Details LIKE '" & txtFilterTickets.Text.Replace("'", "''") & "'"
+                    DGView.CustomFilter = "Description LIKE '*" & txtFilterTickets.Text.Replace("'", "''") & "*' or Details LIKE '*" & txtFilterTickets.Text.Replace("'", "''") & "*'"
                 End If
             End If
 
@@ -376,7 +388,7 @@ Public Class ActivityWindow
             If IsNumeric(txtFilterTickets.Text) Then
                 DGView.CustomFilter = "TicketID = " & txtFilterTickets.Text
             Else
-                DGView.CustomFilter = "HeadText LIKE '" & txtFilterTickets.Text.Replace("'", "''") & "' or Text LIKE '" & txtFilterTickets.Text.Replace("'", "''") & "'"
+                DGView.CustomFilter = "Description LIKE '*" & txtFilterTickets.Text.Replace("'", "''") & "*' or Details LIKE '*" & txtFilterTickets.Text.Replace("'", "''") & "*'"
             End If
         Else
             ' An empty filter also drops the StateID filter, so every ticket is shown.
@@ -414,8 +426,8 @@ Public Class ActivityWindow
     End Sub
 
     Private Sub txtCustomerNo_TextChanged(sender As Object, e As Windows.Controls.TextChangedEventArgs) Handles txtCustomerNo.TextChanged
-        If txtCustomerNo.Text <> "" And IsNumeric(txtCustomerNo.Text) Then
-            ' IsNumeric guards the unquoted number in the Select expression.
+        If txtCustomerNo.Text <> "" And Integer.TryParse(txtCustomerNo.Text, Nothing) Then
+            ' Only a whole number goes unquoted into the Select expression.
             Dim rows() As DataRow = DataBase.dsData.Tables("Kunden").Select("[Kunden-Nr] = " & txtCustomerNo.Text)
 
             ' With no matching customer, the previous CustomerID stays in row 0.

@@ -121,6 +121,7 @@ Public Class TicketWindow
                 Else
                     MessageBox.Show("Es ist ein Fehler aufgetreten. Das Ticket kann nicht gefunden werden.", "Fehler beim Auslesen des Tickets", MessageBoxButton.OK, MessageBoxImage.Error)
                     Me.Close()
+                    Return
                 End If
 
                 ' Editing is locked only when the state equals this ID and Invoiced is also set;
@@ -233,6 +234,8 @@ Public Class TicketWindow
 
         Catch ex As Exception
             logError(ex, "Fehler bei der Initialisierung des Tickets", True)
+            ' A window that could not be set up is not handed to the caller.
+            Throw
         End Try
 
     End Sub
@@ -250,8 +253,8 @@ Public Class TicketWindow
 #Region "General"
 
     Private Sub frmTicket_KeyDown(sender As Object, e As Input.KeyEventArgs) Handles Me.KeyDown
-        ' Ctrl+S runs the same handler as the Save button.
-        If Keyboard.Modifiers = ModifierKeys.Control And e.Key = Key.S Then
+        ' Ctrl+S runs the same handler as the Save button, and only while that is enabled.
+        If Keyboard.Modifiers = ModifierKeys.Control And e.Key = Key.S AndAlso rbbtnSave.IsEnabled Then
             rbbtnSave_Click(Me, e)
         End If
     End Sub
@@ -293,7 +296,7 @@ Public Class TicketWindow
                 'Messagebox rot
                 tbStatusmessage.Text = Statusmessage
                 tbStatusmessage.Foreground = Brushes.Red
-                StatusBar.Items.Add(Statusmessage)
+                StatusBar.Items.Add(tbStatusmessage)
                 tmeClearStatus.Interval = 6000
                 tmeClearStatus.Start()
             Case StatusType.InformationMessage
@@ -301,14 +304,14 @@ Public Class TicketWindow
                 tbStatusmessage.Text = Statusmessage
                 tbStatusmessage.TextTrimming = TextTrimming.WordEllipsis
                 tbStatusmessage.Foreground = Brushes.Blue
-                StatusBar.Items.Add(Statusmessage)
+                StatusBar.Items.Add(tbStatusmessage)
                 tmeClearStatus.Interval = 2000
                 tmeClearStatus.Start()
             Case StatusType.SuccessMessage
                 tbStatusmessage.Text = Statusmessage
                 tbStatusmessage.TextTrimming = TextTrimming.WordEllipsis
                 tbStatusmessage.Foreground = Brushes.Green
-                StatusBar.Items.Add(Statusmessage)
+                StatusBar.Items.Add(tbStatusmessage)
                 tmeClearStatus.Interval = 2000
                 tmeClearStatus.Start()
         End Select
@@ -444,6 +447,11 @@ Public Class TicketWindow
                     logError(ex, "Could not save TicketAssignments", True)
                 End Try
             End If
+            ' 0 means the ticket was not written: it stays new and the buttons stay as they are.
+            If MyID = 0 Then
+                setStatusMessage("Das Ticket konnte nicht abgespeichert werden.", StatusType.ErrorMessage)
+                Return
+            End If
             setStatusMessage("Das Ticket wurde abgespeichert.", StatusType.SuccessMessage)
 
             rbbtnSave.IsEnabled = True
@@ -546,7 +554,7 @@ Public Class TicketWindow
     End Sub
 
     Private Sub rbbtnNewActivity_Click(sender As Object, e As RoutedEventArgs) Handles rbbtnNewActivity.Click
-        fTaetigkeit = New ActivityForm(0, MyID, Nothing, Nothing, CInt(TicketTable.Rows(0)("CustomerID")))
+        fTaetigkeit = New ActivityForm(0, MyID, Nothing, Nothing, CInt(If(IsDBNull(TicketTable.Rows(0)("CustomerID")), 0, TicketTable.Rows(0)("CustomerID"))))
         ' The window stays modeless; the list refreshes when it closes.
         AddHandler fTaetigkeit.Closed, AddressOf GetTicketActivity
 
@@ -623,8 +631,8 @@ Public Class TicketWindow
 
 #Region "Combobox - Customer"
     Private Sub txtCustomerNo_TextChanged(sender As Object, e As TextChangedEventArgs) Handles txtCustomerNo.TextChanged
-        If txtCustomerNo.Text <> "" And IsNumeric(txtCustomerNo.Text) Then
-            ' The field is checked with IsNumeric before it is put into the Select expression.
+        If txtCustomerNo.Text <> "" And Integer.TryParse(txtCustomerNo.Text, Nothing) Then
+            ' Only a whole number is put into the Select expression.
             Dim r As DataRow() = DataBase.getTable("Customer").Select("[CustomerID] = " & txtCustomerNo.Text)
             If r.Count > 0 Then
 
@@ -691,7 +699,7 @@ Public Class TicketWindow
 
 #Region "Combobox - CustomerOf"
     Private Sub txtCustomerOf_TextChanged(sender As Object, e As TextChangedEventArgs) Handles txtCustomerOf.TextChanged
-        If txtCustomerOf.Text <> "" And IsNumeric(txtCustomerOf.Text) Then
+        If txtCustomerOf.Text <> "" And Integer.TryParse(txtCustomerOf.Text, Nothing) Then
             Dim r As DataRow() = DataBase.getTable("Customer").Select("[CustomerID] = " & txtCustomerOf.Text)
             If r.Count > 0 Then
                 Dim textBlock As New TextBlock

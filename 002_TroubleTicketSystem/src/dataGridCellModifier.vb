@@ -25,10 +25,11 @@ Public Class dataGridCellModifier
                 End Try
 
 
-                ' A virtualized column has no container until scrolled into view, so scroll and
-                ' ask again; the result may still be Nothing.
+                ' A virtualized column has no container until scrolled into view, so scroll to the
+                ' row's item, lay out and ask again; the result may still be Nothing.
                 If IsNothing(cell) Then
-                    dg.ScrollIntoView(datagridrow, dg.Columns(column))
+                    dg.ScrollIntoView(datagridrow.Item, dg.Columns(column))
+                    datagridrow.UpdateLayout()
                     cell = DirectCast(presenter.ItemContainerGenerator.ContainerFromIndex(column), DataGridCell)
                 End If
 

@@ -21,12 +21,11 @@ Partial Class frmCTI
 
         ' Add any initialization after the InitializeComponent() call.
         config = ConfigManager.getConfig(Reflection.Assembly.GetEntryAssembly.EntryPoint.DeclaringType.Namespace)
-        ' On this path ctiCC stays Nothing and the Closed handler is not attached.
-        ' FocusTextPhoneNumber, CallNumber and Loaded all assume ctiCC was created.
+        ' Without a config the window is not created: FocusTextPhoneNumber, CallNumber and
+        ' Loaded all assume ctiCC was created.
         If IsNothing(config) Then
             MessageBox.Show("CTI: Es konnte keine Konfiguration geladen werden.")
-            Me.Finalize()
-            Return
+            Throw New InvalidOperationException("CTI: Es konnte keine Konfiguration geladen werden.")
         End If
         ctiCC = New renveVel.ctiCallControl(config.CTIDeviceID, config.CTITimer)
 

@@ -10,9 +10,9 @@ Public Class frmException
 
     Private Sub btnSendError_Click(sender As Object, e As RoutedEventArgs) Handles btnSendError.Click
         My.Computer.Clipboard.SetText(strError)
-        ' Opens the default mailto handler with the error as the body; the clipboard holds the
-        ' same text.
-        System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo(String.Format("mailto:support@helpdesk.example?subject=Fehler im Tickensystem aufgetreten&body={0}", strError)))
+        ' Opens the default mailto handler with the error (encoded for the link) as the body; the
+        ' clipboard holds the same text.
+        System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo(String.Format("mailto:support@helpdesk.example?subject=Fehler im Tickensystem aufgetreten&body={0}", Uri.EscapeDataString(strError))))
         Me.Close()
     End Sub
 

@@ -112,8 +112,12 @@ Public Class TroubleTicketOptions
 
     Private Sub btnOK_Click(sender As Object, e As RoutedEventArgs) Handles btnOK.Click
         ' Skipped on first run, or when the tables could not be loaded, so the config is still saved.
+        ' When the billing types cannot be saved, the dialog says so and stays open.
         If Not bFirst AndAlso Not IsNothing(database.getTable("BillingArticle")) Then
-            SaveAbrArtikel()
+            If Not SaveAbrArtikel() Then
+                MessageBox.Show("Die Abrechnungsarten konnten nicht gespeichert werden.", "Fehler", MessageBoxButton.OK, MessageBoxImage.Error)
+                Return
+            End If
         End If
 
         ConfigManager.saveConfig(config)

@@ -50,7 +50,7 @@ Class frmMain
 				config = ConfigManager.getConfig(System.Reflection.Assembly.GetEntryAssembly.EntryPoint.DeclaringType.Namespace)
 				AddHandler ConfigManager.defaultConfigLoaded, AddressOf defaultConfigLoaded
 
-				If config.logDebug Then LogManager.logDebug("Config initialized.", True)
+				If Not IsNothing(config) AndAlso config.logDebug Then LogManager.logDebug("Config initialized.", True)
 
 				If IsNothing(config) Then
 					MessageBox.Show("Es konnte keine Konfiguration geladen werden.")
@@ -747,6 +747,8 @@ Class frmMain
 			' leaves the contact name empty.
 			If config.CTIAvailable AndAlso Not IsNothing(phoneCallObj) AndAlso Not IsNothing(phoneCallObj.referencedObject) Then
 				Dim contactObj = TryCast(phoneCallObj.referencedObject, Contact)
+				' ciNr's Tag holds the caller's customer ID; a vendor or a contact without customer has none.
+				Me.ciNr.Tag = 0
 
 				If Not IsNothing(contactObj) Then
 					Dim custObj As Customer = TryCast(contactObj.referencedObject, Customer)
@@ -761,6 +763,7 @@ Class frmMain
 						End If
 						' ciNr holds the ID that ciNr_Click later uses to look up open tickets.
 						Me.ciNr.Content = custObj.customerID
+						Me.ciNr.Tag = custObj.customerID
 						Me.CallerInfo.Visibility = Windows.Visibility.Visible
 					ElseIf Not IsNothing(suppObj) Then
 						Me.ciFirma.Text = String.Format("{0} {1}", suppObj.name1, suppObj.name2)
@@ -792,6 +795,7 @@ Class frmMain
 							Me.ciOrt.Text = String.Format("{0} {1}", custObj.address.postcode, custObj.address.location)
 						End If
 						Me.ciNr.Content = custObj.customerID
+						Me.ciNr.Tag = custObj.customerID
 						Me.CallerInfo.Visibility = Windows.Visibility.Visible
 					Else
 						Dim suppObj As Vendor = TryCast(phoneCallObj.referencedObject, Vendor)
@@ -839,19 +843,20 @@ Class frmMain
 	End Sub
 
 	Private Sub ciNr_Click(sender As Object, e As RoutedEventArgs) Handles ciNr.Click
-		' A result of 0 means no open ticket exists for the ID shown on ciNr, and a call ticket
-		' due in one hour is created.
-		Dim ticketID As Integer = DataBase.GetOpenTickets(CInt(ciNr.Content))
+		' A result of 0 means no open ticket exists for the caller's customer (ciNr's Tag), and a
+		' call ticket due in one hour is created; a caller without customer gets no ticket.
+		Dim customerID As Integer = CInt(ciNr.Tag)
+		Dim ticketID As Integer = If(customerID = 0, 0, DataBase.GetOpenTickets(customerID))
 
 		Try
-			If ticketID = 0 Then
+			If ticketID = 0 AndAlso customerID <> 0 Then
 				' Clone copies the Ticket schema without rows, so row 0 is the new call ticket.
 				Dim tmpTable As DataTable = DataBase.getTable("Ticket").Clone
 				Dim newRow As DataRow = tmpTable.NewRow
 
 				tmpTable.Rows.Add(newRow)
 				newRow("CustomerOfCompany") = 50000
-				newRow("CustomerID") = ciNr.Content
+				newRow("CustomerID") = customerID
 				newRow("Description") = "Anrufticket " & ciFirma.Text
 				newRow("DueTo") = DateTime.Now.AddHours(1)
 				newRow("StateID") = DataBase.getStateID("Ticket", True)
@@ -864,7 +869,7 @@ Class frmMain
 
 			' The activity start is moved back by CTITimer milliseconds. For example, 30000 starts
 			' it 30 seconds before now.
-			Dim newACtivity As New ActivityForm(0, ticketID, Now - New TimeSpan(0, 0, 0, 0, config.CTITimer), Nothing, CInt(ciNr.Content))
+			Dim newACtivity As New ActivityForm(0, ticketID, Now - New TimeSpan(0, 0, 0, 0, config.CTITimer), Nothing, customerID)
 			newACtivity.Show()
 		Catch ex As Exception
 			LogManager.logError(ex, sender.ToString, True)

@@ -80,6 +80,19 @@ Public Class ucSearch
                 End If
 
             Next
+        ElseIf CType(stackPnlFilters.Children(stackPnlFilters.Children.Count - 1), Border).BorderThickness.Bottom = 0 Then
+            ' The last row was deleted: the new last row takes its bottom edge and add button, as
+            ' add_Filter lays out the last row, and shows no connector.
+            Dim lastBorder As Border = stackPnlFilters.Children(stackPnlFilters.Children.Count - 1)
+            lastBorder.BorderThickness = New Thickness(1, 1, 1, 1)
+            For Each ds As Object In CType(lastBorder.Child, Grid).Children
+                If ds.Name = "leftMiddleCont" Then ds.Margin = New Thickness(ds.Margin.Left + 22, ds.Margin.Top, ds.Margin.Right, ds.Margin.Bottom)
+                If ds.Name = "rightMiddleCont" Then ds.Visibility = Visibility.Hidden
+                If ds.Name = "leftContAdd" Then
+                    ds.Visibility = Visibility.Visible
+                    ds.Margin = New Thickness(22, 0, 0, 0)
+                End If
+            Next
         End If
 
 
@@ -618,10 +631,10 @@ Public Class ucSearch
                 Next
                 If filterCollString <> "" Then
                     ' Drops the trailing "OR " after the last column. For example, "[A] = 5 OR [B]
-                    ' = 5 OR " becomes "[A] = 5 OR [B] = 5 ". The row's connector is then
-                    ' appended. The OR group is not wrapped in parentheses, so in the final
-                    ' expression an AND from a connector binds tighter than these ORs.
-                    filterCollString = filterCollString.Substring(0, filterCollString.LastIndexOf("OR"))
+                    ' = 5 OR " becomes "([A] = 5 OR [B] = 5 )". The row's connector is then
+                    ' appended. The OR group is wrapped in parentheses, so a connector joins whole
+                    ' rows.
+                    filterCollString = "(" & filterCollString.Substring(0, filterCollString.LastIndexOf("OR")) & ")"
                     filterCollString += filterConnector
 
                     filterString += filterCollString
@@ -636,16 +649,20 @@ Public Class ucSearch
         Next
 
         ' Cuts off the connector appended by the last row that contributed, so the expression does
-        ' not end in a dangling AND/OR. For example, "[Name] LIKE 'x'  AND [Id] = 5  AND " becomes
-        ' "[Name] LIKE 'x'  AND [Id] = 5 ".
+        ' not end in a dangling AND/OR. For example, "([Name] LIKE 'x' ) AND ([Id] = 5 ) AND "
+        ' becomes "([Name] LIKE 'x' ) AND ([Id] = 5 )".
         filterString = filterString.Substring(0, filterString.LastIndexOf(connector))
 
 
         ' A new view is built on every tick from the full table, and it replaces the grid's
-        ' source.
-        Dim qbl As DataView = New DataView(DataBase.getTable(tabName), filterString, "", DataViewRowState.CurrentRows)
-        Dim bndlist As BindingListCollectionView = New BindingListCollectionView(qbl)
-        dtaGridResult.ItemsSource = bndlist
+        ' source. Text the filter expression cannot take is logged and leaves the result as it is.
+        Try
+            Dim qbl As DataView = New DataView(DataBase.getTable(tabName), filterString, "", DataViewRowState.CurrentRows)
+            Dim bndlist As BindingListCollectionView = New BindingListCollectionView(qbl)
+            dtaGridResult.ItemsSource = bndlist
+        Catch ex As Exception
+            LogManager.logError(ex, "Filter " & filterString, True)
+        End Try
 
         'stopp des Timers
         tmeApplyFilter.Stop()

@@ -110,9 +110,13 @@ Namespace My
                     Else
                         s_WindowBeingCreated = New Hashtable()
                     End If
-                    ' Add throws if this window type is already in this thread's table.
+                    ' The type is registered only while its constructor runs.
                     s_WindowBeingCreated.Add(GetType(T), Nothing)
-                    Return New T()
+                    Try
+                        Return New T()
+                    Finally
+                        s_WindowBeingCreated.Remove(GetType(T))
+                    End Try
                 Else
                     Return instance
                 End If
