@@ -471,7 +471,7 @@ Partial Public Class ActivityForm
             ' DateDiff with DateInterval.Minute counts minute boundaries crossed, and that count
             ' must stay below 1440. Example: 08:00 to 07:59 the next day gives 1439 and is saved;
             ' 08:00 to 08:00 the next day gives 1440 and is rejected.
-            If CDbl(CStr(DateDiff(DateInterval.Minute, sStartTime, sEndTime))) < 1 * 24 * 60 Then
+            If DateDiff(DateInterval.Minute, sStartTime, sEndTime) < 1 * 24 * 60 Then
 
                 If MyID <> 0 Then
                     ' Assignment errors are reported but do not undo the activity update that
@@ -596,7 +596,7 @@ Partial Public Class ActivityForm
 
             TaetigkeitTable.Rows(0)("CustomerID") = IIf(txtCustomerNo.Text.Trim = "", 0, txtCustomerNo.Text)
 
-            If CDbl(CStr(DateDiff(DateInterval.Minute, sStartTime, sEndTime))) <
+            If DateDiff(DateInterval.Minute, sStartTime, sEndTime) <
                1 * 24 * 60 Then
 
                 If MyID <> 0 Then

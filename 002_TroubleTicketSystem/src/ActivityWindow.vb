@@ -215,7 +215,7 @@ Public Class ActivityWindow
             TaetigkeitTable.Rows(0).Item("CustomerID") = IIf(txtCustomerNo.Text.Trim = "", 0, txtCustomerNo.Text)
             ' DateDiff counts minute boundaries crossed. 08:00 to 08:00 the next day is 1440
             ' and is rejected, while 08:00 to 07:59 the next day is 1439 and is saved.
-            If CDbl(CStr(DateDiff(DateInterval.Minute, startTime, endTime))) < (60D * 24D) Then 'Um als Fehler angesehen zu werden, dürfen die Tätigkeiten keinen Tag überschreiten
+            If DateDiff(DateInterval.Minute, startTime, endTime) < (60D * 24D) Then 'Um als Fehler angesehen zu werden, dürfen die Tätigkeiten keinen Tag überschreiten
                 If MyID <> 0 Then
                     If DataBase.UpdateTable(TaetigkeitTable, "dbo.Activity") Then
                         For Each TaetigkeitArticle As DataRow In articleTable.Rows

@@ -21,9 +21,8 @@ Public Class CustomerIDNameConverter
         Try
             ' Only DBNull short-circuits. A Nothing value still goes on into the filter text.
             If IsDBNull(value) Then Return String.Empty
-            ' The database registered under TroubleTicketACL.RootNameSpace must be a
-            ' TroubleTicketDB. Otherwise the cast throws and every call ends in the catch.
-            If IsNothing(DataBase) Then DataBase = CType(DataBaseManager.DataBase(TroubleTicketACL.RootNameSpace), TroubleTicketDB)
+            ' The database registered under TroubleTicketACL.RootNameSpace, fetched on the first call.
+            If IsNothing(DataBase) Then DataBase = DataBaseManager.DataBase(TroubleTicketACL.RootNameSpace)
             '
             Dim rowSC() As DataRow = DataBase.getTable("Customer").Select("CustomerID = " & value)
             '
@@ -67,7 +66,7 @@ Public Class StateTextConverter
         Try
             ' A missing group or a DBNull ID returns empty text without touching the database.
             If IsDBNull(value) Or String.IsNullOrEmpty(CType(parameter, String)) Then Return String.Empty
-            If IsNothing(DataBase) Then DataBase = CType(DataBaseManager.DataBase(TroubleTicketACL.RootNameSpace), TroubleTicketDB)
+            If IsNothing(DataBase) Then DataBase = DataBaseManager.DataBase(TroubleTicketACL.RootNameSpace)
             '
             Dim rowSC() As DataRow = DataBase.getTable("State").Select("StateGroup = '" & parameter & "' AND StateID = " & value, _
                                                                         "GroupOrder ASC") 'sortierung über Spalte!!
@@ -112,7 +111,7 @@ Public Class StateIndexConverter
             ' Every failure path returns 0, which cannot be told apart from a state whose
             ' GroupOrder is 0.
             If IsDBNull(value) Or String.IsNullOrEmpty(CType(parameter, String)) Then Return 0
-            If IsNothing(DataBase) Then DataBase = CType(DataBaseManager.DataBase(TroubleTicketACL.RootNameSpace), TroubleTicketDB)
+            If IsNothing(DataBase) Then DataBase = DataBaseManager.DataBase(TroubleTicketACL.RootNameSpace)
             '
             Dim rowSC() As DataRow = DataBase.getTable("State").Select("StateGroup = '" & parameter & "' AND StateID = " & value, _
                                                                         "GroupOrder ASC") 'sortierung über Spalte!!
@@ -132,7 +131,7 @@ Public Class StateIndexConverter
             ' Missing input, no match and errors all return DBNull, so the bound source column is
             ' written as null rather than left unchanged.
             If IsDBNull(value) Or String.IsNullOrEmpty(CType(parameter, String)) Then Return DBNull.Value
-            If IsNothing(DataBase) Then DataBase = CType(DataBaseManager.DataBase(TroubleTicketACL.RootNameSpace), TroubleTicketDB)
+            If IsNothing(DataBase) Then DataBase = DataBaseManager.DataBase(TroubleTicketACL.RootNameSpace)
             '
             Dim rowSC() As DataRow = DataBase.getTable("State").Select("StateGroup = '" & parameter & "' AND GroupOrder = " & value, _
                                                                         "GroupOrder ASC") 'sortierung über Spalte!!
@@ -165,7 +164,7 @@ Public Class TicketStateConverter
         Try
             ' Only Nothing returns early. A DBNull value still goes on into the filter.
             If value Is Nothing Then Return 0
-            If IsNothing(DataBase) Then DataBase = CType(DataBaseManager.DataBase(TroubleTicketACL.RootNameSpace), TroubleTicketDB)
+            If IsNothing(DataBase) Then DataBase = DataBaseManager.DataBase(TroubleTicketACL.RootNameSpace)
             '
             Dim AllRecords As Integer = DataBase.getTable("Activity").Select("TicketID=" & value).Count
             ' The StateID is joined in before String.Format runs, so {0} is the only placeholder
@@ -205,7 +204,7 @@ Public Class TicketStatePercentConverter
     Public Function Convert(value As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements IValueConverter.Convert
         Try
             If value Is Nothing Then Return "0 %"
-            If IsNothing(DataBase) Then DataBase = CType(DataBaseManager.DataBase(TroubleTicketACL.RootNameSpace), TroubleTicketDB)
+            If IsNothing(DataBase) Then DataBase = DataBaseManager.DataBase(TroubleTicketACL.RootNameSpace)
             '
             Dim AllRecords As Integer = DataBase.getTable("Activity").Select("TicketID=" & value).Count
             Dim Filter As String = String.Format("TicketID={0} AND StateID=" & DataBase.getStateID("Activity", False), value)
@@ -245,7 +244,7 @@ Public Class StateColorConverter
     ''' </summary>
     Public Function Convert(value As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements IValueConverter.Convert
         Dim bc As New System.Windows.Media.BrushConverter
-        Dim cbRed As System.Windows.Media.Brush = DirectCast((bc.ConvertFrom("#FF25CB00")), System.Windows.Media.Brush)
+        Dim cbRed As System.Windows.Media.Brush = DirectCast(bc.ConvertFrom("#FF25CB00"), System.Windows.Media.Brush)
         Try
 
             If Not (IsNothing(value)) Then
@@ -256,11 +255,11 @@ Public Class StateColorConverter
                 ' and one within the next 24 hours gets the second. For example, with now at 10:00
                 ' a due date of 09:00 tomorrow takes the second branch.
                 If d <= t Then
-                    cbRed = DirectCast((bc.ConvertFrom("#FFFF0000")), System.Windows.Media.Brush)
+                    cbRed = DirectCast(bc.ConvertFrom("#FFFF0000"), System.Windows.Media.Brush)
                 ElseIf d <= t + New System.TimeSpan(1, 0, 0, 0, 0) Then
-                    cbRed = DirectCast((bc.ConvertFrom("#FFFFAE00")), System.Windows.Media.Brush)
+                    cbRed = DirectCast(bc.ConvertFrom("#FFFFAE00"), System.Windows.Media.Brush)
                 ElseIf d > t + New System.TimeSpan(1, 0, 0, 0, 0) Then
-                    cbRed = DirectCast((bc.ConvertFrom("#FF31D600")), System.Windows.Media.Brush)
+                    cbRed = DirectCast(bc.ConvertFrom("#FF31D600"), System.Windows.Media.Brush)
                 End If
                 Return cbRed
             Else

@@ -61,7 +61,7 @@ Public Class TroubleTicketOptions
             config = conf
             InitializeComponent()
             If IsNothing(config) Then
-                config = CType(ConfigManager.getConfig(RootNameSpace), TroubleTicketConfig)
+                config = ConfigManager.getConfig(RootNameSpace)
             End If
         Catch ex As Exception
             LogManager.logError(ex, "Initializing config failed. " & Environment.NewLine, True)
@@ -73,7 +73,7 @@ Public Class TroubleTicketOptions
                 (config.ConnectionString = "") Then
                     bFirst = True
                 Else
-                    database = CType(DataBaseManager.DataBase(RootNameSpace), TroubleTicketDB)
+                    database = DataBaseManager.DataBase(RootNameSpace)
                     userID = ACLs.ACLManager.getCurrentUser(RootNameSpace).usersID
                     ' A user ID of 0 means no user was found. The billing views then stay unset,
                     ' and add and delete have nothing to work on.
@@ -179,14 +179,14 @@ Public Class TroubleTicketOptions
         AbrArtikelModify.RowStateFilter = DataViewRowState.Added
         tableCreate = AbrArtikelModify.ToTable()
         If tableCreate.Rows.Count > 0 Then
-            If ((database.WriteTable(tableCreate, "dbo.BillingArticle")) = 0) Then res = False
+            If database.WriteTable(tableCreate, "dbo.BillingArticle") = 0 Then res = False
         End If
 
         Dim tableUpdate As New DataTable()
         AbrArtikelModify.RowStateFilter = DataViewRowState.ModifiedCurrent
         tableUpdate = AbrArtikelModify.ToTable()
         If tableUpdate.Rows.Count > 0 Then
-            If (Not (database.UpdateTable(tableUpdate, "dbo.BillingArticle"))) Then res = False
+            If Not database.UpdateTable(tableUpdate, "dbo.BillingArticle") Then res = False
         End If
 
         Dim tableDelete As New DataTable()
@@ -194,7 +194,7 @@ Public Class TroubleTicketOptions
         ' Deleted rows expose only their original values, which identify the rows to remove.
         tableDelete = AbrArtikelModify.ToTable()
         If tableDelete.Rows.Count > 0 Then
-            If (Not (database.DeleteTable(tableDelete, "dbo.BillingArticle"))) Then res = False
+            If Not database.DeleteTable(tableDelete, "dbo.BillingArticle") Then res = False
         End If
 
         ' Changes are kept only if all three batches succeed. Otherwise every pending change is

@@ -11,7 +11,7 @@ Imports RBControl.ACLs
 Public Class ucSearch
 
 
-    Private DataBase As TroubleTicketDB = CType(DataBaseManager.DataBase(TroubleTicketACL.RootNameSpace), TroubleTicketDB)
+    Private DataBase As TroubleTicketDB = DataBaseManager.DataBase(TroubleTicketACL.RootNameSpace)
 
 
     'Brush Converter for Designing FilterBorder Colour
