@@ -389,7 +389,7 @@ Partial Public Class ActivityForm
     ''' <summary>
     ''' Clears every message at once, not only the oldest.
     ''' </summary>
-    Private Sub tmeBlinkStop_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles tmeClearStatus.Tick
+    Private Sub tmeClearStatus_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles tmeClearStatus.Tick
         StatusBar.Items.Clear()
         tmeClearStatus.Stop()
     End Sub

@@ -142,7 +142,7 @@ Public Class ActivityWindow
     ''' <summary>
     ''' One-shot. It clears every status item, not only the latest one.
     ''' </summary>
-    Private Sub tmeBlinkStop_Tick(sender As Object, e As System.EventArgs) Handles tmeClearStatus.Tick
+    Private Sub tmeClearStatus_Tick(sender As Object, e As System.EventArgs) Handles tmeClearStatus.Tick
         StatusBar.Items.Clear()
         tmeClearStatus.Stop()
     End Sub
@@ -562,23 +562,23 @@ Public Class ActivityWindow
             Dim failStyle As New Style
             failStyle.Setters.Add(New Setter(BorderBrushProperty, Brushes.Red))
 
-            Dim cellContent As DataGridCell = CType(e.EditingElement.Parent, DataGridCell)
+            Dim cell As DataGridCell = CType(e.EditingElement.Parent, DataGridCell)
 
             ' Content is the editing element here, so the check sees the value being
             ' committed.
-            If cellContent.Content.Text = "" Then
-                cellContent.Style = failStyle
-                If cellDictionary.ContainsKey(cellContent) Then
-                    cellDictionary(cellContent) = False
+            If cell.Content.Text = "" Then
+                cell.Style = failStyle
+                If cellDictionary.ContainsKey(cell) Then
+                    cellDictionary(cell) = False
                 Else
-                    cellDictionary.Add(cellContent, False)
+                    cellDictionary.Add(cell, False)
                 End If
             Else
-                cellContent.Style = Nothing
-                If cellDictionary.ContainsKey(cellContent) Then
-                    cellDictionary(cellContent) = True
+                cell.Style = Nothing
+                If cellDictionary.ContainsKey(cell) Then
+                    cellDictionary(cell) = True
                 Else
-                    cellDictionary.Add(cellContent, True)
+                    cellDictionary.Add(cell, True)
                 End If
             End If
         End If
@@ -611,27 +611,27 @@ Public Class ActivityWindow
                 End If
 
                 ' Always checks the last grid row, where new articles are placed.
-                Dim cellContent As DataGridCell = dataGridCellModifier.GetCell(dataGridArticles, dataGridArticles.Items.Count - 1, col.DisplayIndex)
+                Dim cell As DataGridCell = dataGridCellModifier.GetCell(dataGridArticles, dataGridArticles.Items.Count - 1, col.DisplayIndex)
 
-                If IsNothing(cellContent) Then
+                If IsNothing(cell) Then
                     Continue For
                 End If
 
                 Dim failStyle As New Style
                 failStyle.Setters.Add(New Setter(BorderBrushProperty, Brushes.Red))
 
-                If cellContent.Content.Text = "" Then
-                    cellContent.Style = failStyle
-                    If cellDictionary.ContainsKey(cellContent) Then
-                        cellDictionary(cellContent) = False
+                If cell.Content.Text = "" Then
+                    cell.Style = failStyle
+                    If cellDictionary.ContainsKey(cell) Then
+                        cellDictionary(cell) = False
                     Else
-                        cellDictionary.Add(cellContent, False)
+                        cellDictionary.Add(cell, False)
                     End If
 
                     ' An empty Quantity gets focus and edit mode, so the user fills it in
                     ' straight away.
                     If col.Header = "Quantity" Then
-                        cellContent.Focus()
+                        cell.Focus()
                         dataGridArticles.BeginEdit()
                     End If
                 End If

@@ -244,7 +244,7 @@ Public Class StateColorConverter
     ''' </summary>
     Public Function Convert(value As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements IValueConverter.Convert
         Dim bc As New System.Windows.Media.BrushConverter
-        Dim cbRed As System.Windows.Media.Brush = DirectCast(bc.ConvertFrom("#FF25CB00"), System.Windows.Media.Brush)
+        Dim stateBrush As System.Windows.Media.Brush = DirectCast(bc.ConvertFrom("#FF25CB00"), System.Windows.Media.Brush)
         Try
 
             If Not (IsNothing(value)) Then
@@ -255,15 +255,15 @@ Public Class StateColorConverter
                 ' and one within the next 24 hours gets the second. For example, with now at 10:00
                 ' a due date of 09:00 tomorrow takes the second branch.
                 If d <= t Then
-                    cbRed = DirectCast(bc.ConvertFrom("#FFFF0000"), System.Windows.Media.Brush)
+                    stateBrush = DirectCast(bc.ConvertFrom("#FFFF0000"), System.Windows.Media.Brush)
                 ElseIf d <= t + New System.TimeSpan(1, 0, 0, 0, 0) Then
-                    cbRed = DirectCast(bc.ConvertFrom("#FFFFAE00"), System.Windows.Media.Brush)
+                    stateBrush = DirectCast(bc.ConvertFrom("#FFFFAE00"), System.Windows.Media.Brush)
                 ElseIf d > t + New System.TimeSpan(1, 0, 0, 0, 0) Then
-                    cbRed = DirectCast(bc.ConvertFrom("#FF31D600"), System.Windows.Media.Brush)
+                    stateBrush = DirectCast(bc.ConvertFrom("#FF31D600"), System.Windows.Media.Brush)
                 End If
-                Return cbRed
+                Return stateBrush
             Else
-                Return cbRed
+                Return stateBrush
             End If
         Catch ex As Exception
             LogManager.logError(ex, "Convert-StateColorConverter", True)

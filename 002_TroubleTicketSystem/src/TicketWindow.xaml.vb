@@ -279,7 +279,7 @@ Public Class TicketWindow
     ''' <summary>
     ''' Der tmeClearStatus_Tick entfernt die Statusmeldung nach einer bestimmten Zeit wieder.
     ''' </summary>
-    Private Sub tmeBlinkStop_Tick(sender As Object, e As EventArgs) Handles tmeClearStatus.Tick
+    Private Sub tmeClearStatus_Tick(sender As Object, e As EventArgs) Handles tmeClearStatus.Tick
         'Statusmeldung entfernen
         StatusBar.Items.Clear()
         tmeClearStatus.Stop()
@@ -354,14 +354,12 @@ Public Class TicketWindow
 #Region "Dropdown"
 
     ''' <summary>
-    ''' DataView2 is the same object as custView, so each loop pass appends to custView's filter,
-    ''' e.g. "[CustomerID] = 5 OR [CustomerID] = 7 OR [CustomerID] = 9".
+    ''' Each loop pass appends to custView's filter, e.g. "[CustomerID] = 5 OR [CustomerID] = 7 OR [CustomerID] = 9".
     ''' </summary>
     Public Sub SearchCustomer(SearchText As String)
         'aufgerufen wenn von der tätigkeit von einer anderen MDI ein kunde angezeigt wird
         'Search CustomerID 
         Dim i As Integer
-        Dim DataView2 As DataView
 
         If IsNumeric(SearchText) = True Then
             'filter BusinessParter
@@ -370,10 +368,8 @@ Public Class TicketWindow
 
             If custEmpView.Count > 0 Then
                 For i = 0 To custEmpView.Count - 1
-                    'DataView2 is the result of the selected combobox
-                    DataView2 = custView
                     'filter the list of the MDI employee list of the salesperson  
-                    DataView2.RowFilter &= " OR " & String.Format("[CustomerID] = {0}", custEmpView(i)(1))
+                    custView.RowFilter &= " OR " & String.Format("[CustomerID] = {0}", custEmpView(i)(1))
                 Next
             End If
         Else
@@ -383,10 +379,8 @@ Public Class TicketWindow
 
             If custEmpView.Count > 0 Then
                 For i = 0 To custEmpView.Count - 1
-                    'DataView2 is the result of the selected combobox
-                    DataView2 = custView
                     'filter the list of the MDI employee list of the salesperson  
-                    DataView2.RowFilter &= " OR " & String.Format("[CustomerID] = {0}", custEmpView(i)(1))
+                    custView.RowFilter &= " OR " & String.Format("[CustomerID] = {0}", custEmpView(i)(1))
 
                 Next
             End If
@@ -409,7 +403,7 @@ Public Class TicketWindow
 
             If DataBase.UpdateTable(TicketTable, "dbo.Ticket") = True Then
                 Try
-                    ACLManager.SaveAssignments(TroubleTicketACL.RootNameSpace, ticketAssignments)
+                    ACLManager.saveAssignments(TroubleTicketACL.RootNameSpace, ticketAssignments)
                 Catch ex As Exception
                     logError(ex, "Could not save TicketAssignments", True)
                     setStatusMessage("Die Ticketzuweisung konnte nicht abgespeichert werden.", StatusType.ErrorMessage)
@@ -442,7 +436,7 @@ Public Class TicketWindow
 
                     Next
 
-                    ACLManager.SaveAssignments(TroubleTicketACL.RootNameSpace, ticketAssignments)
+                    ACLManager.saveAssignments(TroubleTicketACL.RootNameSpace, ticketAssignments)
                 Catch ex As Exception
                     logError(ex, "Could not save TicketAssignments", True)
                 End Try
@@ -475,7 +469,7 @@ Public Class TicketWindow
 
             If DataBase.UpdateTable(TicketTable, "dbo.Ticket") = True Then
                 Try
-                    ACLManager.SaveAssignments(TroubleTicketACL.RootNameSpace, ticketAssignments)
+                    ACLManager.saveAssignments(TroubleTicketACL.RootNameSpace, ticketAssignments)
 
                 Catch ex As Exception
                     logError(ex, "Could not save TicketAssignments", True)
@@ -505,7 +499,7 @@ Public Class TicketWindow
 
                     Next
 
-                    ACLManager.SaveAssignments(TroubleTicketACL.RootNameSpace, ticketAssignments)
+                    ACLManager.saveAssignments(TroubleTicketACL.RootNameSpace, ticketAssignments)
 
                 Catch ex As Exception
                     logError(ex, "Could not save TicketAssignments", True)
@@ -826,8 +820,7 @@ Public Class TicketWindow
             Dim assignment As Assignment = ticketAssignments.Find(Function(x As Assignment) x.users.Equals(user))
             If IsNothing(assignment) Then
                 'assignment no found, save a new one!
-                Dim ass As New Assignment(user, MyID, "Ticket", Configs.TroubleTicketConfig.RootNameSpace, -1)
-                ticketAssignments.Add(ass)
+                ticketAssignments.Add(New Assignment(user, MyID, "Ticket", Configs.TroubleTicketConfig.RootNameSpace, -1))
 
 
             ElseIf assignment.isDeleted Then

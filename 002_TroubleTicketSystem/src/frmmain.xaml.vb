@@ -221,7 +221,7 @@ Class frmMain
 		If Not CTIWindow.IsVisible Then
 			CTIWindow = New Window
 			Dim cti = New UCCTI
-			Dim gaugeStyle As Style = Nothing
+			Dim gadgetStyle As Style = Nothing
 
 			CTIWindow.Title = "Telefonie"
 			CTIWindow.WindowStyle = Windows.WindowStyle.ToolWindow
@@ -231,10 +231,10 @@ Class frmMain
 			' The glass style is used only while desktop composition is on. Otherwise Style stays
 			' Nothing and the default look applies.
 			If SystemParameters.IsGlassEnabled Then
-				gaugeStyle = My.Application.Resources("GadgetStyle")
+				gadgetStyle = My.Application.Resources("GadgetStyle")
 			End If
 
-			CTIWindow.Style = gaugeStyle
+			CTIWindow.Style = gadgetStyle
 			CTIWindow.Name = "toolWindow"
 			CTIWindow.Height = 175
 			CTIWindow.Width = 550
@@ -424,13 +424,13 @@ Class frmMain
 			' restores the menu's label and image. Any non-null sender is then checked again and
 			' applied.
 			If IsNothing(sender) OrElse sender.isChecked = False Then
-				Dim activityFiler As New Filter
-				activityFiler.Tag = "Activity"
-				activityFiler.Label = "Kein Filter"
-				activityFiler.Value = ""
+				Dim activityFilter As New Filter
+				activityFilter.Tag = "Activity"
+				activityFilter.Label = "Kein Filter"
+				activityFilter.Value = ""
 
 				'Remove the current filter
-				ucDash.setFilters(New List(Of Filter) From {activityFiler})
+				ucDash.setFilters(New List(Of Filter) From {activityFilter})
 				FilterActivity.LargeImageSource = rbbtnShowOpenActivities.SmallImageSource
 				FilterActivity.Label = "Filter Tätigkeit"
 			End If
@@ -448,19 +448,19 @@ Class frmMain
 
 	Private Sub rbbtnAbrechnung_Click(sender As Object, e As RoutedEventArgs) Handles rbbtnAbrechnung.Click
 		Try
-			Dim test As New frmOrder
-			test.Show()
+			Dim fOrder As New frmOrder
+			fOrder.Show()
 		Catch ex As Exception
 			LogManager.logError(ex, sender.ToString & vbNewLine, True)
 		End Try
 	End Sub
 
 	Private Sub rbbtnAbrechnungAuswerten_Click(sender As Object, e As RoutedEventArgs) Handles rbbtnAbrechnungAuswerten.Click
-		Dim test As New frmOrder
+		Dim fOrder As New frmOrder
 
 		Try
 			' Evaluation opens the same form as billing, but modally.
-			test.ShowDialog()
+			fOrder.ShowDialog()
 		Catch ex As Exception
 			LogManager.logError(ex, sender.ToString & vbNewLine, True)
 		End Try
@@ -869,8 +869,8 @@ Class frmMain
 
 			' The activity start is moved back by CTITimer milliseconds. For example, 30000 starts
 			' it 30 seconds before now.
-			Dim newACtivity As New ActivityForm(0, ticketID, Now - New TimeSpan(0, 0, 0, 0, config.CTITimer), Nothing, customerID)
-			newACtivity.Show()
+			Dim newActivity As New ActivityForm(0, ticketID, Now - New TimeSpan(0, 0, 0, 0, config.CTITimer), Nothing, customerID)
+			newActivity.Show()
 		Catch ex As Exception
 			LogManager.logError(ex, sender.ToString, True)
 		End Try

@@ -106,10 +106,6 @@ Public Class ucSearch
         sender.ToString()
 
 
-        Dim chbxSender As New CheckBox
-        chbxSender = sender
-
-
         Dim filterGrid As New Grid
         Dim filterMiddle As New Expander
         Dim filterRightSide As New TextBox
@@ -136,7 +132,7 @@ Public Class ucSearch
         Next
 
         'Abhängig ob der Checkbtn True oder False zurückgibt wird gleichzeitig das Einschalten und Ausschalten bewerkstelligt
-        If chbxSender.IsChecked Then
+        If sender.IsChecked Then
             filterMiddle.IsEnabled = True
             filterRightSide.IsEnabled = True
             filterRightMiddle.IsEnabled = True
@@ -186,13 +182,13 @@ Public Class ucSearch
 
         Dim headerString As String = ""
         Dim sndParent As StackPanel
-        Dim senPanent As Expander
+        Dim parentExpander As Expander
         headerString = sender.Content
         sndParent = sender.Parent
-        senPanent = sndParent.Parent
+        parentExpander = sndParent.Parent
 
 
-        senPanent.Header = headerString
+        parentExpander.Header = headerString
 
         tmeApplyFilter.Start()
 
@@ -454,10 +450,10 @@ Public Class ucSearch
                 Next
 
                 firstBorder.BorderThickness = New Thickness(1, 1, 1, 0)
-                Dim SndLastBorderGrid As New Grid
-                SndLastBorderGrid = firstBorder.Child
+                Dim FirstBorderGrid As New Grid
+                FirstBorderGrid = firstBorder.Child
 
-                For Each ds In SndLastBorderGrid.Children
+                For Each ds In FirstBorderGrid.Children
                     If ds.Name = "leftMiddleCont" And stackPnlFilters.Children.Count = 2 Then
                         ds.Margin = New Thickness(ds.Margin.Left + 22, ds.Margin.Top, ds.Margin.Right, ds.Margin.Bottom)
                     End If
@@ -657,9 +653,8 @@ Public Class ucSearch
         ' A new view is built on every tick from the full table, and it replaces the grid's
         ' source. Text the filter expression cannot take is logged and leaves the result as it is.
         Try
-            Dim qbl As DataView = New DataView(DataBase.getTable(tabName), filterString, "", DataViewRowState.CurrentRows)
-            Dim bndlist As BindingListCollectionView = New BindingListCollectionView(qbl)
-            dtaGridResult.ItemsSource = bndlist
+            Dim resultView As DataView = New DataView(DataBase.getTable(tabName), filterString, "", DataViewRowState.CurrentRows)
+            dtaGridResult.ItemsSource = New BindingListCollectionView(resultView)
         Catch ex As Exception
             LogManager.logError(ex, "Filter " & filterString, True)
         End Try

@@ -46,14 +46,14 @@ Namespace DBs
             Return execute("Delete", t, dbTable, False, False) <> 0
         End Function
 
-        ''' <summary>The state of a group with the lowest GroupOrder (flag True: initial) or the highest (flag False: closed/done); 0 if none.</summary>
-        Public Function getStateID(group As String, flag As Boolean) As Integer
+        ''' <summary>The state of a group with the lowest GroupOrder (initial True) or the highest (initial False: closed/done); 0 if none.</summary>
+        Public Function getStateID(group As String, initial As Boolean) As Integer
             Dim states = From r As DataRow In getTable("State").Rows
                          Where CStr(r("StateGroup")) = group
                          Order By CInt(r("GroupOrder"))
                          Select CInt(r("StateID"))
             If Not states.Any() Then Return 0
-            Return If(flag, states.First(), states.Last())
+            Return If(initial, states.First(), states.Last())
         End Function
 
         ''' <summary>The newest stored ticket of the customer that is not closed; 0 for none.</summary>
@@ -74,17 +74,17 @@ Namespace DBs
 
         ''' <summary>
         ''' A view over a copy of the rows of t that have an Assignment row for t's table: for user
-        ''' value, for any user when value is "", and with flag True the rows that have none at all.
+        ''' value, for any user when value is "", and with unassigned True the rows that have none at all.
         ''' </summary>
-        Public Function createRelationFilteredView(t As DataTable, column As String, value As Object, flag As Boolean) As DataView
+        Public Function createRelationFilteredView(t As DataTable, column As String, value As Object, unassigned As Boolean) As DataView
             Dim anyUser As Boolean = value Is Nothing OrElse value.ToString() = ""
             Dim assigned As New HashSet(Of Integer)(
                 From a As DataRow In getTable("Assignment").Rows
-                Where CStr(a("TableName")) = t.TableName AndAlso (flag OrElse anyUser OrElse Equals(a(column), CInt(value)))
+                Where CStr(a("TableName")) = t.TableName AndAlso (unassigned OrElse anyUser OrElse Equals(a(column), CInt(value)))
                 Select CInt(a("ObjectID")))
             Dim result As DataTable = t.Clone()
             For Each r As DataRow In t.Rows
-                If r.RowState <> DataRowState.Deleted AndAlso assigned.Contains(CInt(r(0))) <> flag Then result.ImportRow(r)
+                If r.RowState <> DataRowState.Deleted AndAlso assigned.Contains(CInt(r(0))) <> unassigned Then result.ImportRow(r)
             Next
             Return New DataView(result)
         End Function
