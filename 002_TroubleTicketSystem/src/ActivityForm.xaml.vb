@@ -13,8 +13,8 @@ Partial Public Class ActivityForm
     ''' <summary>
     ''' Shared by all instances of the window and fetched once, when the type is first used.
     ''' </summary>
-    Public Shared config As RBControl.Configs.TroubleTicketConfig = RBControl.Configs.ConfigManager.getConfig("TroubleTicketSystem")
-    Public Shared DataBase As RBControl.DBs.TroubleTicketDB = RBControl.DBs.DataBaseManager.DataBase("TroubleTicketSystem")
+    Public Shared config As RBControl.Configs.TroubleTicketConfig = RBControl.Configs.ConfigManager.getConfig(RBControl.Configs.TroubleTicketConfig.RootNameSpace)
+    Public Shared DataBase As RBControl.DBs.TroubleTicketDB = RBControl.DBs.DataBaseManager.DataBase(RBControl.Configs.TroubleTicketConfig.RootNameSpace)
     Private dtCall As DateTime
     ''' <summary>
     ''' Stays 0 until the activity has been written. Until then the save handlers insert instead of

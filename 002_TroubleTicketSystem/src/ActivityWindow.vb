@@ -14,8 +14,8 @@ Imports System.Windows.Media
 ''' </summary>
 Public Class ActivityWindow
 
-    Public Shared config As TroubleTicketConfig = ConfigManager.getConfig("TroubleTicketSystem")
-    Public Shared DataBase As TroubleTicketDB = DataBaseManager.DataBase("TroubleTicketSystem")
+    Public Shared config As TroubleTicketConfig = ConfigManager.getConfig(TroubleTicketConfig.RootNameSpace)
+    Public Shared DataBase As TroubleTicketDB = DataBaseManager.DataBase(TroubleTicketConfig.RootNameSpace)
 
     'Variables
     Dim dtCall As Date

@@ -47,7 +47,7 @@ Class frmMain
 			End Try
 
 			Try
-				config = ConfigManager.getConfig(System.Reflection.Assembly.GetEntryAssembly.EntryPoint.DeclaringType.Namespace)
+				config = ConfigManager.getConfig(RootNameSpace)
 				AddHandler ConfigManager.defaultConfigLoaded, AddressOf defaultConfigLoaded
 
 				If Not IsNothing(config) AndAlso config.logDebug Then LogManager.logDebug("Config initialized.", True)
