@@ -632,7 +632,7 @@ Public Class ucDashboard
 
 #End Region
 
-#Region "Projections control events"
+#Region "Expander control events"
     ''' <summary>
     ''' With both lists open the ticket row gets two thirds of the height; a collapsed list's row is
     ''' sized Auto so it keeps only its header.
