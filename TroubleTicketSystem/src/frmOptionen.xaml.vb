@@ -175,21 +175,21 @@ Public Class TroubleTicketOptions
         Dim AbrArtikelModify = New DataView(database.getTable("BillingArticle"))
         Dim res As Boolean = True
 
-        Dim tableCreate As New DataTable()
+        Dim tableCreate As DataTable
         AbrArtikelModify.RowStateFilter = DataViewRowState.Added
         tableCreate = AbrArtikelModify.ToTable()
         If tableCreate.Rows.Count > 0 Then
             If database.WriteTable(tableCreate, "dbo.BillingArticle") = 0 Then res = False
         End If
 
-        Dim tableUpdate As New DataTable()
+        Dim tableUpdate As DataTable
         AbrArtikelModify.RowStateFilter = DataViewRowState.ModifiedCurrent
         tableUpdate = AbrArtikelModify.ToTable()
         If tableUpdate.Rows.Count > 0 Then
             If Not database.UpdateTable(tableUpdate, "dbo.BillingArticle") Then res = False
         End If
 
-        Dim tableDelete As New DataTable()
+        Dim tableDelete As DataTable
         AbrArtikelModify.RowStateFilter = DataViewRowState.Deleted
         ' Deleted rows expose only their original values, which identify the rows to remove.
         tableDelete = AbrArtikelModify.ToTable()

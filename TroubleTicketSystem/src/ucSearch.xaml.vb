@@ -106,7 +106,7 @@ Public Class ucSearch
         sender.ToString()
 
 
-        Dim filterGrid As New Grid
+        Dim filterGrid As Grid
         Dim filterMiddle As New Expander
         Dim filterRightSide As New TextBox
         Dim filterRightMiddle As New Expander
@@ -417,7 +417,7 @@ Public Class ucSearch
 
                 firstBorder.BorderThickness = New Thickness(1, 1, 1, 1)
 
-                Dim FirstBorderGrid As New Grid
+                Dim FirstBorderGrid As Grid
                 FirstBorderGrid = firstBorder.Child
 
                 For Each ds In FirstBorderGrid.Children
@@ -426,7 +426,7 @@ Public Class ucSearch
                     End If
                 Next
             Else
-                Dim LastBorderGrid As New Grid
+                Dim LastBorderGrid As Grid
                 LastBorderGrid = lastBorder.Child
 
                 For Each ds In LastBorderGrid.Children
@@ -450,7 +450,7 @@ Public Class ucSearch
                 Next
 
                 firstBorder.BorderThickness = New Thickness(1, 1, 1, 0)
-                Dim FirstBorderGrid As New Grid
+                Dim FirstBorderGrid As Grid
                 FirstBorderGrid = firstBorder.Child
 
                 For Each ds In FirstBorderGrid.Children
@@ -471,7 +471,7 @@ Public Class ucSearch
                 sndLastBorder = stackPnlFilters.Children(stackPnlFilters.Children.Count - 2)
                 sndLastBorder.BorderThickness = New Thickness(1, 1, 1, 0)
 
-                Dim secLastBorderGrid As New Grid
+                Dim secLastBorderGrid As Grid
                 secLastBorderGrid = sndLastBorder.Child
 
                 For Each ds In secLastBorderGrid.Children
@@ -553,7 +553,7 @@ Public Class ucSearch
             Dim filterConnector As String = ""
             Dim filterActive As Boolean = False
             Dim filterColumnColl As New Dictionary(Of String, String)
-            Dim filterGrd As New Grid
+            Dim filterGrd As Grid
 
             'Bindung der Grids un Expander in eine Collection
             filterGrd = ds.Child
