@@ -3,7 +3,6 @@ Imports System.Windows.Controls
 Imports System.Windows.Input
 Imports System.Windows.Media
 Imports RBControl.DBs
-Imports RBControl.BaseClassData
 Imports RBControl.LogManager
 Imports RBControl.Configs
 Imports RBCalendar
